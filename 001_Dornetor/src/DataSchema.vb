@@ -206,7 +206,7 @@ Public Module Extensions
     ''' Sets an internal type to this DataColumn. The corresponding .NET Type gets set accordingly.
     ''' </summary>
     <System.Runtime.CompilerServices.Extension()>
-    Public Sub SetInternalType(dataColumn As Data.DataColumn, internalType As Types.InternalType)
+    Public Sub SetInternalType(dataColumn As DataColumn, internalType As Types.InternalType)
         If dataColumn Is Nothing Then Throw New ArgumentNullException("dataColumn")
         If internalType Is Nothing Then Throw New ArgumentNullException("internalType")
 
@@ -229,7 +229,7 @@ Public Module Extensions
     ''' Returns the InternalType of this DataColumn.
     ''' </summary>
     <Runtime.CompilerServices.Extension()>
-    Public Function GetInternalType(dataColumn As Data.DataColumn) As Types.InternalType
+    Public Function GetInternalType(dataColumn As DataColumn) As Types.InternalType
         If dataColumn Is Nothing Then Throw New ArgumentNullException("dataColumn")
 
         Dim result = TryCast(dataColumn.ExtendedProperties("InternalType"), Types.InternalType)

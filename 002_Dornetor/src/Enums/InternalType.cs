@@ -16,12 +16,14 @@ namespace Dornetor.Enums
 		public const String Single = "single";
 		public const String Double = "double";
 		public const String Decimal = "decimalstrict";
+		public const String DecimalStrict = Decimal;
 		public const String Percentage = "percentage";
 		public const String Money = "money";
 		public const String MoneySmall = "moneysmall";
 		public const String Date = "date";
 		public const String DateTime = "datetime";
         public const String DateTimeOld = "datetime_old";
+        public const String DateTime_old = DateTimeOld;
         public const String DateTimeSmall = "datetimesmall";
 		public const String DateTimeOffset = "datetimeoffset";
 		public const String Time = "time";
@@ -30,6 +32,7 @@ namespace Dornetor.Enums
 		public const String Guid = "guid";
 		public const String Binary = "binary";
 		public const String VarBinary = "varbinary";
+		public const String SqlServerVarbinary = VarBinary;
         public const String TextSimple = "textsimple";
         public const String Text = "text";
 		public const String Json = "json";

@@ -1,0 +1,23 @@
+Imports System.IO
+
+''' <summary>
+''' Reads the service settings that scripts/services.sh writes to .services/settings.env.
+''' </summary>
+Public Module TestSettings
+    Private ReadOnly _values As Lazy(Of Dictionary(Of String, String)) = New Lazy(Of Dictionary(Of String, String))(AddressOf Load)
+
+    Public Function [Get](key As String) As String
+        Return _values.Value(key)
+    End Function
+
+    Private Function Load() As Dictionary(Of String, String)
+        Dim folder = New DirectoryInfo(AppContext.BaseDirectory)
+        While folder IsNot Nothing AndAlso Not File.Exists(Path.Combine(folder.FullName, ".services", "settings.env"))
+            folder = folder.Parent
+        End While
+        If folder Is Nothing Then Throw New FileNotFoundException("Run scripts/services.sh first: .services/settings.env is missing.")
+        Return File.ReadAllLines(Path.Combine(folder.FullName, ".services", "settings.env")).
+            Where(Function(l) l.Contains("=")).
+            ToDictionary(Function(l) l.Substring(0, l.IndexOf("="c)), Function(l) l.Substring(l.IndexOf("="c) + 1))
+    End Function
+End Module
