@@ -1230,7 +1230,7 @@ namespace Dornetor.Types
             if (this.Length > 0)
             {
               int wholePartNumbers = this.Length - this.Scale;
-              if (System.Convert.ToDouble(return_decimal) >= Math.Pow(10, wholePartNumbers))
+              if (Math.Abs(System.Convert.ToDouble(return_decimal)) >= Math.Pow(10, wholePartNumbers))
               {
                 convertedValue = null;
                 error = new DornetorException(string.Format("Decimal whole number part size exceeds {0} digits.", wholePartNumbers), Errors.ValueNotNumeric) { { "Value", value } };
@@ -1262,7 +1262,7 @@ namespace Dornetor.Types
                 Match dateTimeWithTimeZoneRemovalMatches = dateTimeWithTimeZoneRemoval.Match(trimmedValue);
 
                 if (!dateTimeWithTimeZoneRemovalMatches.Success ||
-                    System.DateTime.TryParseExact(trimmedValue.Replace(dateTimeWithTimeZoneRemovalMatches.Groups[dateTimeWithTimeZoneRemovalMatches.Groups.Count - 1].Value, string.Empty).Trim(), "ddd, dd MMM yyyy HH:mm", culture, DateTimeStyles.AssumeUniversal, out return_datetime))
+                    !System.DateTime.TryParseExact(trimmedValue.Replace(dateTimeWithTimeZoneRemovalMatches.Groups[dateTimeWithTimeZoneRemovalMatches.Groups.Count - 1].Value, string.Empty).Trim(), "ddd, dd MMM yyyy HH:mm", culture, DateTimeStyles.AssumeUniversal, out return_datetime))
                 {
                   // Text containing '+' is parsed with its offset. .DateTime then keeps the clock
                   // time as written, dropping the offset rather than converting it.
@@ -1433,7 +1433,7 @@ namespace Dornetor.Types
             }
 
             convertedValue = null;
-            error = new DornetorException(Errors.ValueNotDateTime) { { "Value", value } };
+            error = new DornetorException(Dornetor.Enums.ErrorCodes.Convert.ToGuid) { { "Value", value } };
             return false;
 
           case Dornetor.Enums.InternalType.Json:
@@ -2346,7 +2346,7 @@ namespace Dornetor.Types
             return "timestamp_ltz";
 
         case Dornetor.Enums.InternalType.Time: return "time";
-        case Dornetor.Enums.InternalType.Guid: return "varchar(25)";
+        case Dornetor.Enums.InternalType.Guid: return "varchar(36)";
         case Dornetor.Enums.InternalType.Binary: 
         case Dornetor.Enums.InternalType.SqlServerVarbinary:
           return (this.Length > 0 && this.Length <= 8000) ?
@@ -2774,7 +2774,7 @@ namespace Dornetor.Types
             {
               if (parsedDate.ToOADate() >= 0 && parsedDate.ToOADate() <= 2)
               {
-                value = t;
+                value = parsedDate.TimeOfDay;
                 return true;
               }
 
@@ -2847,7 +2847,7 @@ namespace Dornetor.Types
         return currentType;
 
       if (currentType == null)
-        return DetectFromValue(newValue, culture, advancedNumberParsing: true);
+        return DetectFromValue(newValue, culture, ignoreDate, advancedNumberParsing: true);
 
       // Unlimited Unicode text is the widest type and absorbs everything, so later values are not
       // inspected.
@@ -3125,7 +3125,7 @@ namespace Dornetor.Types
         case Dornetor.Enums.InternalType.TextSimple:
         case Dornetor.Enums.InternalType.Text:
         case Dornetor.Enums.InternalType.Json:
-          return (value == null && value is object[]) ? (value as object[]).Length : 0;
+          return (value as string)?.Length ?? (value as Array)?.Length ?? 0;
       }
 
       return this.GetSqlServerSize(0);
