@@ -197,9 +197,9 @@ namespace Dornetor.WebRequests {
                     break;
 
                 case "transfer-encoding":
-                    _WebRequest.TransferEncoding = value;
                     // TransferEncoding can only be set when chunked sending is on.
                     _WebRequest.SendChunked = true;
+                    _WebRequest.TransferEncoding = value;
                     break;
 
                 case "user-agent":
@@ -316,11 +316,11 @@ namespace Dornetor.WebRequests {
         /// </summary>
         public void SetMultiPartFileContent(Dictionary<string, object> formData, string fileName, Stream fileStream) {
             var boundary = "----------------------------" + DateTime.Now.Ticks.ToString("x");
-            byte[] boundarybytes = System.Text.Encoding.ASCII.GetBytes(Environment.NewLine + "--" + boundary + Environment.NewLine);
-            byte[] trailer = System.Text.Encoding.ASCII.GetBytes(Environment.NewLine + "--" + boundary + "--");
+            byte[] boundarybytes = System.Text.Encoding.ASCII.GetBytes("\r\n" + "--" + boundary + "\r\n");
+            byte[] trailer = System.Text.Encoding.ASCII.GetBytes("\r\n" + "--" + boundary + "--");
             // Each form field is written as a part of its own, ahead of the file part; values are
             // formatted with ToString.
-            string formdataTemplate = Environment.NewLine + "--" + boundary + Environment.NewLine + "Content-Disposition: form-data; name=\"{0}\";" + Environment.NewLine + Environment.NewLine + "{1}";
+            string formdataTemplate = "\r\n" + "--" + boundary + "\r\n" + "Content-Disposition: form-data; name=\"{0}\";" + "\r\n" + "\r\n" + "{1}";
             using (MemoryStream requestStream = new MemoryStream()) {
                 foreach (var httpPostedParam in formData) {
                     string formitem = string.Format(formdataTemplate, httpPostedParam.Key, httpPostedParam.Value);
@@ -329,7 +329,7 @@ namespace Dornetor.WebRequests {
                 }
 
                 requestStream.Write(boundarybytes, 0, boundarybytes.Length);
-                string headerTemplate = "Content-Disposition: form-data; name=\"{0}\"; filename=\"{1}\"" + Environment.NewLine + " Content-Type: application/octet-stream" + Environment.NewLine + Environment.NewLine;
+                string headerTemplate = "Content-Disposition: form-data; name=\"{0}\"; filename=\"{1}\"" + "\r\n" + "Content-Type: application/octet-stream" + "\r\n" + "\r\n";
                 string header = string.Format(headerTemplate, "file", fileName);
                 byte[] headerbytes = System.Text.Encoding.UTF8.GetBytes(header);
                 requestStream.Write(headerbytes, 0, headerbytes.Length);
@@ -374,10 +374,10 @@ namespace Dornetor.WebRequests {
                 if (new int[] { 301, 302, 303, 307, 308 }.Contains((int)httpWebResponse.StatusCode)) {
                     if (!string.IsNullOrWhiteSpace(httpWebResponse.Headers["Location"]) && _AllowedRedirections > 0) {
                         var location = httpWebResponse.Headers["Location"];
-                        // Only a path starting with / is turned into an absolute URL; the port of
-                        // the old address is not kept.
+                        // Only a path starting with / is turned into an absolute URL, on the
+                        // scheme, host and port of the old address.
                         if (location.StartsWith("/")) {
-                            location = httpWebResponse.ResponseUri.Scheme + "://" + httpWebResponse.ResponseUri.Host + location;
+                            location = httpWebResponse.ResponseUri.Scheme + "://" + httpWebResponse.ResponseUri.Authority + location;
                         }
                         var previousUri = _WebRequest.RequestUri;
                         var newRequest = Clone(location, copyContent: false);
@@ -447,7 +447,7 @@ namespace Dornetor.WebRequests {
                     if (!string.IsNullOrWhiteSpace(httpWebResponse.Headers["Location"]) && _AllowedRedirections > 0) {
                         var location = httpWebResponse.Headers["Location"];
                         if (location.StartsWith("/")) {
-                            location = httpWebResponse.ResponseUri.Scheme + "://" + httpWebResponse.ResponseUri.Host + location;
+                            location = httpWebResponse.ResponseUri.Scheme + "://" + httpWebResponse.ResponseUri.Authority + location;
                         }
                         var previousUri = _WebRequest.RequestUri;
                         var newRequest = Clone(location, copyContent: false);
