@@ -65,7 +65,7 @@ public static class SqlServerUtils
                     break;
                 case "varbinary":
                     foreach (Row r in table.Rows)
-                        size += 2 + (r[column] as byte[])?.Length ?? 0;
+                        size += 2 + ((r[column] as byte[])?.Length ?? 0);
                     break;
                 case "guid":
                     size += 16 * rowsCount;
@@ -77,7 +77,7 @@ public static class SqlServerUtils
                     break;
                 case "textsimple":
                     foreach (Row r in table.Rows)
-                        size += 2 +  (r[column] as string)?.Length ?? 0;
+                        size += 2 +  ((r[column] as string)?.Length ?? 0);
                     break;
                 case "bit":
                 case "byte":

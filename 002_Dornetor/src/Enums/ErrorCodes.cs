@@ -121,10 +121,11 @@ namespace Dornetor.Enums
             if (errorCode == ErrorCodes.UnexpectedSituation)
                 return true;
 
-            if (errorCode < 700 && errorCode > 800)
+            if (errorCode < 700 || errorCode > 800)
                 return GetEnumNameByCode(errorCode)?.Contains("Unknown") ?? true;
 
-            // Any other code reaching this point is reported as a known error.
+            // Only Formula codes (700-800) reach this point; they are known errors, since their
+            // "Unknown..." names describe user mistakes.
             return false;
         }
 
@@ -1153,8 +1154,8 @@ namespace Dornetor.Enums
             public const int SyntaxError = 9000;
             /// <summary>
             /// This is a different value from the top-level UnknownError (1). Only the top-level 1
-            /// gets the fixed check in IsUnknownError. 9001 counts as unknown in the DataHook
-            /// variant only through its name.
+            /// gets the fixed check in IsUnknownError. 9001 counts as unknown in both checks only
+            /// through its name.
             /// </summary>
             public const int UnknownError = 9001;
             public const int ReturnNaN = 9002;
