@@ -214,8 +214,8 @@ Public Class LogBuilder
             End If
             SyncLock _SyncLock
                 ' Skipping the break when nothing has been written keeps the log from starting
-                ' with an empty line.
-                If Position > 0 Then
+                ' with an empty line. A byte-order mark the writer put in the file is not text.
+                If Position > If(_StreamWriter?.Encoding.GetPreamble().Length, 0) Then
                     Write(Environment.NewLine, Enums.FormattingOptions.None)
                 End If
                 If _StringBuilder IsNot Nothing Then
