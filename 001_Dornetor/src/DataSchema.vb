@@ -178,6 +178,10 @@ Public Class DataSchemaColumn
             Object.Equals(Me.SourceName, otherCIS.SourceName)
     End Function
 
+    Public Overrides Function GetHashCode() As Integer
+        Return HashCode.Combine(DisplayName, Identifier, Index, InternalType, IsHidden, IsUniqueKey, SourceName)
+    End Function
+
     Function GetInternalType() As Types.InternalType
         Dim result As New Types.InternalType(Me.InternalType)
 
