@@ -82,9 +82,9 @@ Public Module CassandraHelper
                         End If
                     Next
 
-                    ' Rows are read only when MaxRows is set and positive. Otherwise the table
-                    ' comes back with columns and no rows.
-                    If pDataLoadInfo.MaxRows.HasValue AndAlso pDataLoadInfo.MaxRows.Value > 0 Then
+                    ' Rows are read only when pRowCount is positive. Otherwise the table comes
+                    ' back with columns and no rows.
+                    If pRowCount > 0 Then
                         While dr.Read()
                             Dim NewRow = dt.NewRow()
                             For i = 0 To dr.FieldCount - 1
@@ -95,14 +95,14 @@ Public Module CassandraHelper
                                         NewRow(dt.Columns(i).ColumnName) = CType(dr(i), Cassandra.LocalDate).ToDateTimeOffset()
                                     ElseIf dr.GetFieldType(i) Is GetType(Cassandra.LocalTime) Then
                                         Dim OracleTimeSpan = CType(dr(i), Cassandra.LocalTime)
-                                        NewRow(dt.Columns(i).ColumnName) = TimeSpan.FromMilliseconds(OracleTimeSpan.TotalNanoseconds / 1000)
+                                        NewRow(dt.Columns(i).ColumnName) = TimeSpan.FromMilliseconds(OracleTimeSpan.TotalNanoseconds / 1000000)
                                     Else
                                         NewRow(dt.Columns(i).ColumnName) = dr(i)
                                     End If
                                 End If
                             Next
                             dt.Rows.Add(NewRow)
-                            If dt.Rows.Count > pDataLoadInfo.MaxRows.Value Then
+                            If dt.Rows.Count >= pRowCount Then
                                 Exit While
                             End If
                         End While

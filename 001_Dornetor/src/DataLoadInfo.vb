@@ -116,9 +116,6 @@ Public Class DataLoadInfo
     Public View As String
     <MacroField()>
     Public StoredProcedure As String
-    ''' <summary>
-    ''' Nothing, zero or a negative value makes the Cassandra reader return columns but no rows.
-    ''' </summary>
     Public MaxRows As Integer? = Nothing
     <MacroField()>
     Public LDAPColumns As String
