@@ -260,7 +260,7 @@ Public Module MongoDBShellHelper
                               Optional processAction As Action(Of Process) = Nothing) As MongoImportResult
         ' Each stderr line is matched separately. "12 document(s) imported successfully. 3
         ' document(s) failed to import." yields 12 and 3.
-        Dim regexReason As Regex = New Regex("(Failed: (.*)\s)")
+        Dim regexReason As Regex = New Regex("(Failed: (.*?)\s*$)")
         Dim regexImported As Regex = New Regex("(([0-9]+) document\(s\) imported successfully.)")
         Dim regexFailed As Regex = New Regex("(([0-9]+) document\(s\) failed to import.)")
 
