@@ -13,9 +13,8 @@ public static class MySqlUtils
     public static string QuoteName(string name)
     {
         if (name == null) throw new ArgumentNullException(nameof(name));
-        // Backticks inside the name are escaped with a backslash so the result stays one quoted
-        // identifier.
-        return $"`{name.Replace("`", "\\`")}`";
+        // Backticks inside the name are doubled so the result stays one quoted identifier.
+        return $"`{name.Replace("`", "``")}`";
     }
 }
 }
