@@ -112,12 +112,7 @@ Public Class MySqlHelperTests
     <Fact>
     Public Sub ThroughSshTunnelWithPasswordAndWithKeyText()
         Dim info = MySqlHelperTests.Info()
-        info.UseSSH = True
-        info.SSHHost = TestSettings.Get("SSH_HOST")
-        info.SSHPort = CInt(TestSettings.Get("SSH_PORT"))
-        info.SSHUser = TestSettings.Get("SSH_USER")
-        info.SSHAuthenticationType = "password"
-        info.SSHPassword = TestSettings.Get("SSH_PASSWORD")
+        TestSettings.UseSsh(info, "password")
         Assert.Equal(3L, MySqlHelper.GetRowCount(info))
         Dim marker = "my-ssh-" & Guid.NewGuid().ToString("N")
         info.SSHAuthenticationType = "publickey"

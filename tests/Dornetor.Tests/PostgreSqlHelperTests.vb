@@ -138,12 +138,7 @@ Public Class PostgreSqlHelperTests
             info.SSLValidateServerCertificate = True
             info.SSLAuthorityCert = File.ReadAllText(TestSettings.Get("PG_CA"))
         Else
-            info.UseSSH = True
-            info.SSHHost = TestSettings.Get("SSH_HOST")
-            info.SSHPort = CInt(TestSettings.Get("SSH_PORT"))
-            info.SSHUser = TestSettings.Get("SSH_USER")
-            info.SSHAuthenticationType = mode
-            info.SSHPassword = TestSettings.Get("SSH_PASSWORD")
+            TestSettings.UseSsh(info, mode)
             If keyFile IsNot Nothing Then info.SSHPrivateKey = File.ReadAllText(TestSettings.Get(keyFile))
             If keyFile = "SSH_KEY_PASS" Then info.SSHPassphrase = TestSettings.Get("SSH_KEY_PASSPHRASE")
             Assert.NotEqual(CInt(info.Port), CInt(PostgreSqlHelper.ExecuteAction(info, Function(server, port) port)))
@@ -159,11 +154,7 @@ Public Class PostgreSqlHelperTests
     <Fact>
     Public Sub WrongSshPasswordFailsWithTheSshError()
         Dim info = NewInfo()
-        info.UseSSH = True
-        info.SSHHost = TestSettings.Get("SSH_HOST")
-        info.SSHPort = CInt(TestSettings.Get("SSH_PORT"))
-        info.SSHUser = TestSettings.Get("SSH_USER")
-        info.SSHAuthenticationType = "password"
+        TestSettings.UseSsh(info, "password")
         info.SSHPassword = "wrong"
         Assert.Throws(Of Renci.SshNet.Common.SshAuthenticationException)(Sub() PostgreSqlHelper.TestConnection(info))
     End Sub

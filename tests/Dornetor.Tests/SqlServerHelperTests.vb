@@ -118,12 +118,7 @@ Public Class SqlServerHelperTests
     <Fact>
     Public Sub ThroughSshTunnelWithPasswordAndWithKeyText()
         Dim info = SqlServerHelperTests.Info()
-        info.UseSSH = True
-        info.SSHHost = TestSettings.Get("SSH_HOST")
-        info.SSHPort = CInt(TestSettings.Get("SSH_PORT"))
-        info.SSHUser = TestSettings.Get("SSH_USER")
-        info.SSHAuthenticationType = "password"
-        info.SSHPassword = TestSettings.Get("SSH_PASSWORD")
+        TestSettings.UseSsh(info, "password")
         info.Port = 1 ' the tunnel always goes to 1433
         Assert.Equal(3L, SqlServerHelper.GetRowCount(info))
         ' The tunnel overload rewrites Server and Port to the local end of the tunnel.

@@ -10,6 +10,18 @@ Public Module TestSettings
         Return _values.Value(key)
     End Function
 
+    ''' <summary>
+    ''' Points info at the OpenSSH server of scripts/services.sh with its user and password.
+    ''' </summary>
+    Public Sub UseSsh(info As DataLoadInfo, authenticationType As String)
+        info.UseSSH = True
+        info.SSHHost = [Get]("SSH_HOST")
+        info.SSHPort = CInt([Get]("SSH_PORT"))
+        info.SSHUser = [Get]("SSH_USER")
+        info.SSHAuthenticationType = authenticationType
+        info.SSHPassword = [Get]("SSH_PASSWORD")
+    End Sub
+
     Private Function Load() As Dictionary(Of String, String)
         Dim folder = New DirectoryInfo(AppContext.BaseDirectory)
         While folder IsNot Nothing AndAlso Not File.Exists(Path.Combine(folder.FullName, ".services", "settings.env"))
