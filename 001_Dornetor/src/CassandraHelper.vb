@@ -13,7 +13,7 @@ Public Module CassandraHelper
     End Function
 
     ''' <summary>
-    ''' Returns Nothing, not an empty list, when an AuthenticationException is caught. Other errors
+    ''' Returns Nothing, not an empty list, when an UnauthorizedException is caught. Other errors
     ''' propagate.
     ''' </summary>
     Public Function GetTables(pDataLoadInfo As DataLoadInfo) As List(Of String)
@@ -21,8 +21,8 @@ Public Module CassandraHelper
             Using CassandraClusterConnection = GetClusterConnection(pDataLoadInfo)
                 Return CassandraClusterConnection.Metadata.GetTables(pDataLoadInfo.Database).ToList()
             End Using
-        Catch ex As Cassandra.AuthenticationException
-            'No big deal if cant list the tables for a given keyspace
+        Catch ex As Cassandra.UnauthorizedException
+            'No big deal if the user may not list the tables for a given keyspace
         Catch ex As Cassandra.DriverException
             Throw
         End Try
@@ -52,7 +52,7 @@ Public Module CassandraHelper
             Using CassandraClusterConnection = GetClusterConnection(pDataLoadInfo)
                 CassandraClusterConnection.Metadata.GetTables(pDataLoadInfo.Database).ToList()
             End Using
-        Catch ex As Cassandra.AuthenticationException
+        Catch ex As Cassandra.UnauthorizedException
             'The database was connected just fine but the user does not have the permissions to list the tables for the given keyspace
             'In that case, at least the test connection is successful
         Catch ex As Cassandra.DriverException
@@ -95,7 +95,7 @@ Public Module CassandraHelper
                                         NewRow(dt.Columns(i).ColumnName) = CType(dr(i), Cassandra.LocalDate).ToDateTimeOffset()
                                     ElseIf dr.GetFieldType(i) Is GetType(Cassandra.LocalTime) Then
                                         Dim OracleTimeSpan = CType(dr(i), Cassandra.LocalTime)
-                                        NewRow(dt.Columns(i).ColumnName) = TimeSpan.FromMilliseconds(OracleTimeSpan.TotalNanoseconds / 1000000)
+                                        NewRow(dt.Columns(i).ColumnName) = TimeSpan.FromTicks(OracleTimeSpan.TotalNanoseconds \ 100)
                                     Else
                                         NewRow(dt.Columns(i).ColumnName) = dr(i)
                                     End If

@@ -4,7 +4,8 @@
 // that scripts/services.sh creates), reached through Npgsql at the contact point, port and login
 // of the connection string. Keyspaces are that database's schemas, tables their tables, and a
 // query runs with the default keyspace as its search path. A refused login is an
-// AuthenticationException, any other failure to connect a DriverException.
+// AuthenticationException, a missing privilege (SQLSTATE 42501) an UnauthorizedException, any
+// other failure to connect a DriverException.
 using System;
 using System.Collections.Generic;
 using Npgsql;
@@ -19,6 +20,11 @@ namespace Cassandra
     public class AuthenticationException : DriverException
     {
         public AuthenticationException(string message, Exception innerException) : base(message, innerException) { }
+    }
+
+    public class UnauthorizedException : DriverException
+    {
+        public UnauthorizedException(string message, Exception innerException) : base(message, innerException) { }
     }
 
     public class Builder
@@ -95,6 +101,11 @@ namespace Cassandra
             {
                 connection.Dispose();
                 throw new AuthenticationException(ex.MessageText, ex);
+            }
+            catch (PostgresException ex) when (ex.SqlState == PostgresErrorCodes.InsufficientPrivilege)
+            {
+                connection.Dispose();
+                throw new UnauthorizedException(ex.MessageText, ex);
             }
             catch (NpgsqlException ex)
             {

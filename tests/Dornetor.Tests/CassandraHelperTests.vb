@@ -37,9 +37,9 @@ Public Class CassandraHelperTests
     End Sub
 
     <Fact>
-    Public Sub GetTablesListsTheKeyspaceTablesOrNothingWhenTheLoginIsRefused()
+    Public Sub GetTablesListsTheKeyspaceTablesAndFailsWhenTheLoginIsRefused()
         Assert.Equal({"events"}, CassandraHelper.GetTables(Info()))
-        Assert.Null(CassandraHelper.GetTables(Info("wrong")))
+        Assert.Throws(Of Cassandra.AuthenticationException)(Function() CassandraHelper.GetTables(Info("wrong")))
     End Sub
 
     <Fact>
@@ -50,9 +50,9 @@ Public Class CassandraHelperTests
     End Sub
 
     <Fact>
-    Public Sub TestConnectionPassesOnARefusedLoginAndFailsOnAnUnreachableServer()
+    Public Sub TestConnectionFailsOnARefusedLoginOrAnUnreachableServer()
         CassandraHelper.TestConnection(Info())
-        CassandraHelper.TestConnection(Info("wrong"))
+        Assert.Throws(Of Cassandra.AuthenticationException)(Sub() CassandraHelper.TestConnection(Info("wrong")))
         Assert.Throws(Of Cassandra.DriverException)(Sub() CassandraHelper.TestConnection(Info(port:=1)))
     End Sub
 
@@ -65,5 +65,12 @@ Public Class CassandraHelperTests
         Assert.Equal(New DateTimeOffset(2024, 1, 5, 0, 0, 0, TimeSpan.Zero), table.Rows(4)("day"))
         Assert.Equal(New TimeSpan(1, 4, 0), table.Rows(4)("at"))
         Assert.Equal("e5", CStr(table.Rows(4)("name")))
+    End Sub
+
+    <Fact>
+    Public Sub GetDataTableKeepsTimesExact()
+        Dim query = Info()
+        query.Query = "SELECT TIME '01:33:35.999935' AS at"
+        Assert.Equal(TimeSpan.Parse("01:33:35.999935"), CassandraHelper.GetDataTable(query, 1, Nothing).Rows(0)("at"))
     End Sub
 End Class
