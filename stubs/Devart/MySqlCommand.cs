@@ -49,7 +49,7 @@ namespace Devart.Data.MySql
                 command.Parameters.AddWithValue("@dornetor_page_size", maxRecords);
                 try
                 {
-                    return command.ExecuteReader(behavior);
+                    return new MySqlDataReader(command.ExecuteReader(behavior));
                 }
                 catch (Connector.MySqlException ex) when (ex.ErrorCode == Connector.MySqlErrorCode.ParseError)
                 {
@@ -58,7 +58,7 @@ namespace Devart.Data.MySql
             });
         }
 
-        protected override DbDataReader ExecuteDbDataReader(CommandBehavior behavior) => Run(command => command.ExecuteReader(behavior));
+        protected override DbDataReader ExecuteDbDataReader(CommandBehavior behavior) => Run(command => new MySqlDataReader(command.ExecuteReader(behavior)));
 
         protected override async Task<DbDataReader> ExecuteDbDataReaderAsync(CommandBehavior behavior, CancellationToken cancellationToken)
         {
@@ -68,7 +68,7 @@ namespace Devart.Data.MySql
                 {
                     var command = NewCommand();
                     command.CommandTimeout = 0;
-                    return await command.ExecuteReaderAsync(behavior, cancellationToken);
+                    return new MySqlDataReader(await command.ExecuteReaderAsync(behavior, cancellationToken));
                 }
                 catch (Connector.MySqlException) when (_connection.RetryAfterLoss(attempt))
                 {

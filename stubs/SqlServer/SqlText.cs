@@ -28,13 +28,15 @@ static class SqlText
     }
 
     /// <summary>[bracket] quoting to "double quotes", TOP n to LIMIT n, COUNT_BIG to COUNT, sys.databases to
-    /// the server's databases.</summary>
+    /// the server's databases, INFORMATION_SCHEMA.TABLES to the database's own tables and views.</summary>
     public static string ToPostgres(string sql)
     {
         sql = Brackets(sql);
         sql = Regex.Replace(sql, @"\bCOUNT_BIG\s*\(", "COUNT(", Opts);
         sql = Regex.Replace(sql, @"\bsys\.databases\b",
             "(SELECT datname::text AS name FROM pg_database WHERE NOT datistemplate) AS databases", Opts);
+        sql = Regex.Replace(sql, @"\bINFORMATION_SCHEMA\.TABLES\b",
+            "(SELECT * FROM information_schema.tables WHERE table_schema NOT IN ('pg_catalog', 'information_schema')) AS tables", Opts);
         var top = Regex.Match(sql, @"^(\s*SELECT\s+(?:DISTINCT\s+)?)TOP\s*\(?\s*(\d+)\s*\)?\s+(.*?)(\s*;?\s*)$", Opts);
         if (top.Success)
             sql = top.Groups[1].Value + top.Groups[3].Value + " LIMIT " + top.Groups[2].Value + top.Groups[4].Value;

@@ -10,11 +10,13 @@ Imports Dornetor.Exceptions
 Public Class MySqlHelperTests
     Private Shared ReadOnly Ready As New Lazy(Of Boolean)(Function()
                                                               Run("CREATE DATABASE IF NOT EXISTS my_tests;
-                                                                   DROP TABLE IF EXISTS my_tests.my_items, my_tests.`my``odd`;
+                                                                   DROP TABLE IF EXISTS my_tests.my_items, my_tests.`my``odd`, my_tests.my_unsigned;
                                                                    CREATE TABLE my_tests.my_items (id INT PRIMARY KEY, name VARCHAR(20));
                                                                    INSERT INTO my_tests.my_items VALUES (1, 'a'), (2, 'b'), (3, 'c');
                                                                    CREATE TABLE my_tests.`my``odd` (id INT);
                                                                    INSERT INTO my_tests.`my``odd` VALUES (1);
+                                                                   CREATE TABLE my_tests.my_unsigned (id INT UNSIGNED PRIMARY KEY, big BIGINT UNSIGNED, flags BIT(8));
+                                                                   INSERT INTO my_tests.my_unsigned VALUES (4294967295, 18446744073709551615, b'10000001');
                                                                    CREATE OR REPLACE VIEW my_tests.my_slow AS SELECT SLEEP(2) AS s;
                                                                    CREATE USER IF NOT EXISTS 'my_x509'@'%' REQUIRE SUBJECT '/CN=dornetor';
                                                                    GRANT SELECT ON my_tests.* TO 'my_x509'@'%';")
@@ -69,6 +71,12 @@ Public Class MySqlHelperTests
     <Fact>
     Public Sub RowCountOfATableNamedWithABacktick()
         Assert.Equal(1L, MySqlHelper.GetRowCount(Info("my`odd")))
+    End Sub
+
+    <Fact>
+    Public Sub DataTableLoadsUnsignedAndBitColumns()
+        Dim table = MySqlHelper.GetDataTable(Info(query:="SELECT id, big, flags FROM my_unsigned"), 1, Nothing)
+        Assert.Equal(New Object() {4294967295L, 18446744073709551615D, 129L}, table.Rows(0).ItemArray)
     End Sub
 
     <Fact>

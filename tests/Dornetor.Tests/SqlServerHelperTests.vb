@@ -12,8 +12,12 @@ Public Class SqlServerHelperTests
     Private Const Password = "ss-pass-1"
     Private Shared ReadOnly Ready As New Lazy(Of Boolean)(AddressOf Setup)
 
+    Private Shared Function PgConnection(database As String) As NpgsqlConnection
+        Return New NpgsqlConnection($"Host={TestSettings.Get("PG_HOST")};Port={TestSettings.Get("PG_PORT")};Username={TestSettings.Get("PG_USER")};Password={TestSettings.Get("PG_PASSWORD")};Database={database};Pooling=false")
+    End Function
+
     Private Shared Function Pg(sql As String, ParamArray values() As Object) As Object
-        Using connection As New NpgsqlConnection($"Host={TestSettings.Get("PG_HOST")};Port={TestSettings.Get("PG_PORT")};Username={TestSettings.Get("PG_USER")};Password={TestSettings.Get("PG_PASSWORD")};Database={TestSettings.Get("PG_DATABASE")};Pooling=false"),
+        Using connection = PgConnection(TestSettings.Get("PG_DATABASE")),
               command As New NpgsqlCommand(sql, connection)
             For i = 0 To values.Length - 1
                 command.Parameters.AddWithValue("p" & i, values(i))
@@ -69,6 +73,18 @@ Public Class SqlServerHelperTests
         Using connection = SqlServerHelper.GetOpenConnection(Info())
             Assert.Equal({"Open", TestSettings.Get("PG_DATABASE")}, {connection.State.ToString(), connection.Database})
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub GetTablesListsOnlyTheDatabaseOwnTablesAndViews()
+        Using connection = PgConnection("ss_db"),
+              command As New NpgsqlCommand("DROP SCHEMA public CASCADE; CREATE SCHEMA public; CREATE TABLE ss_a (id int); CREATE VIEW ss_b AS SELECT 1 AS one", connection)
+            connection.Open()
+            command.ExecuteNonQuery()
+        End Using
+        Dim info = SqlServerHelperTests.Info()
+        info.Database = "ss_db"
+        Assert.Equal({"public.ss_a", "public.ss_b"}, SqlServerHelper.GetTables(info).OrderBy(Function(name) name))
     End Sub
 
     <Fact>
