@@ -216,15 +216,15 @@ Public Module Extensions
 
         ' The InternalType object is stored next to the .NET type so GetInternalType can
         ' return it unchanged. The .NET type alone loses detail such as length.
+        ' The -1 means no limit: it clears a limit left over from an earlier type before the new
+        ' type is set, since a non-string type refuses one.
+        dataColumn.MaxLength = -1
         dataColumn.DataType = internalType.ToDotNet()
         dataColumn.ExtendedProperties("InternalType") = internalType
 
-        ' Only a string column with a positive length gets a limit. The -1 means no limit and
-        ' also clears a limit left over from an earlier type.
+        ' Only a string column with a positive length gets a limit.
         If dataColumn.DataType Is GetType(String) AndAlso internalType.Length > 0 Then
             dataColumn.MaxLength = internalType.Length
-        Else
-            dataColumn.MaxLength = -1
         End If
     End Sub
 

@@ -90,6 +90,15 @@ Public Class DataSchemaTests
     End Sub
 
     <Fact>
+    Public Sub SetInternalTypeRetypesASizedTextColumn()
+        Dim column As New DataColumn("c")
+        column.SetInternalType(New InternalType("textsimple(40)"))
+        column.SetInternalType(InternalType.Int64)
+        Assert.Equal(GetType(Long), column.DataType)
+        Assert.Equal(-1, column.MaxLength)
+    End Sub
+
+    <Fact>
     Public Sub RemoveDornetorIdDropsTheColumnAlsoFromThePrimaryKey()
         Dim table As New DataTable
         table.Columns.Add("a")
