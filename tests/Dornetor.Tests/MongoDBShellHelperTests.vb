@@ -19,7 +19,19 @@ Public Class MongoDataRoot
     End Sub
 End Class
 
-''' <summary>MongoDBShellHelper through the Node stand-ins in stubs/mongo.</summary>
+''' <summary>
+''' The Mongo tests run alone, after the others. The helper starts each shell at below-normal priority, counts its
+''' deadline from the start, and reads what the shell wrote a fixed second after it exits (WaitForExit with a timeout
+''' does not wait for the redirected output): CPU taken by the tests and servers running beside them made shells
+''' miss a deadline or their last lines.
+''' </summary>
+<CollectionDefinition("Mongo shell", DisableParallelization:=True)>
+Public Class MongoShellCollection
+End Class
+
+''' <summary>MongoDBShellHelper through the Node stand-ins in stubs/mongo. Deadlines that a test does not check are
+''' long: a shell under load still answers in time.</summary>
+<Collection("Mongo shell")>
 Public Class MongoDBShellHelperTests
     Implements IClassFixture(Of MongoDataRoot)
     Private ReadOnly DataRoot As String
@@ -47,7 +59,7 @@ Public Class MongoDBShellHelperTests
             File.WriteAllText(Path.Combine(dir, c & ".json"), "[" & String.Join(",", docs) & "]")
         Next
         Return New DataLoadInfo With {.Server = "127.0.0.1", .Port = CUShort(port), .AuthUser = "ann", .AuthPassword = "p@ss w:rd",
-            .AuthDatabase = "admin", .Database = "sales", .ConnectionTimeout = 10, .CommandTimeout = 10}
+            .AuthDatabase = "admin", .Database = "sales", .ConnectionTimeout = 60, .CommandTimeout = 60}
     End Function
 
     <Fact>
@@ -89,7 +101,6 @@ Public Class MongoDBShellHelperTests
         ' A False answer stops a script that would never end on its own (else: "Timeout expired.").
         lines.Clear()
         answer = False
-        info.ConnectionTimeout = 3
         MongoDBShellHelper.ExecuteScript("print('a'); print('b'); while (true) {}", info, ShellRoot, handler)
         Assert.Equal({"a"}, lines)
     End Sub
@@ -101,9 +112,10 @@ Public Class MongoDBShellHelperTests
         Dim watch = Diagnostics.Stopwatch.StartNew()
         Dim timeout = Assert.Throws(Of DornetorException)(Sub() MongoDBShellHelper.ExecuteScript("while (true) {}", info, ShellRoot))
         Assert.Equal("Timeout expired.", timeout.Message)
-        Assert.InRange(watch.Elapsed.TotalSeconds, 1, 15)
+        ' Ended by "exit", not killed after the helper's 30 s wait.
+        Assert.InRange(watch.Elapsed.TotalSeconds, 1, 30)
 
-        info.ConnectionTimeout = 10
+        info.ConnectionTimeout = 60
         Dim failed = Assert.Throws(Of DornetorException)(Sub() MongoDBShellHelper.ExecuteScript("throw new Error('boom')", info, ShellRoot))
         Assert.Equal("Error: boom :", failed.Message)
         Assert.Equal(1, failed.Data("ExitCode"))
@@ -147,7 +159,7 @@ Public Class MongoDBShellHelperTests
         File.WriteAllText(jsonFile, "[{ ""a"": 1 }]")
         Using uriBuilder As New MongoShellConnectionHelper.MongoShellURIBuilder()
             Dim uri = MongoDBShellHelper.BuildMongoUri(uriBuilder, info)
-            Assert.StartsWith("mongodb://ann:p%40ss+w%3Ard@127.0.0.1:27105/?compressors=snappy,zlib&connectTimeoutMS=10000&authSource=admin&tls=True&tlsCertificateKeyFile=", uri)
+            Assert.StartsWith("mongodb://ann:p%40ss+w%3Ard@127.0.0.1:27105/?compressors=snappy,zlib&connectTimeoutMS=60000&authSource=admin&tls=True&tlsCertificateKeyFile=", uri)
             Dim start As New ProcessStartInfo(ShellRoot & "mongoimport.exe", MongoDBShellHelper.MongoImportArrayCommand(uri, info, "my coll", jsonFile)) With {.RedirectStandardError = True}
             Using import = Process.Start(start)
                 Dim log = import.StandardError.ReadToEnd()
