@@ -11,19 +11,18 @@ using Connector = MySqlConnector;
 
 namespace Devart.Data.MySql
 {
-    public class MySqlDataReader : ForwardingDataReader
+    public class MySqlDataReader : ForwardingDataReader<Connector.MySqlDataReader>
     {
-        private readonly Connector.MySqlDataReader _inner;
         private Type[] _types;
 
-        internal MySqlDataReader(Connector.MySqlDataReader inner) : base(inner) { _inner = inner; }
+        internal MySqlDataReader(Connector.MySqlDataReader inner) : base(inner) { }
 
         /// <summary>The dotConnect type of a column whose MySqlConnector type differs, else null.</summary>
         private Type DevartType(int ordinal)
         {
             if (_types == null)
             {
-                var columns = _inner.GetColumnSchema();
+                var columns = Inner.GetColumnSchema();
                 _types = new Type[columns.Count];
                 for (int i = 0; i < columns.Count; i++)
                 {
@@ -39,11 +38,11 @@ namespace Devart.Data.MySql
             return _types[ordinal];
         }
 
-        public override Type GetFieldType(int ordinal) => DevartType(ordinal) ?? _inner.GetFieldType(ordinal);
+        public override Type GetFieldType(int ordinal) => DevartType(ordinal) ?? Inner.GetFieldType(ordinal);
 
         public override object GetValue(int ordinal)
         {
-            var value = _inner.GetValue(ordinal);
+            var value = Inner.GetValue(ordinal);
             var type = DevartType(ordinal);
             if (type == null || value is DBNull) return value;
             // BIT(64) fills all 64 bits: its value is the same bits as an Int64.
@@ -52,7 +51,7 @@ namespace Devart.Data.MySql
 
         public override DataTable GetSchemaTable()
         {
-            var schema = _inner.GetSchemaTable();
+            var schema = Inner.GetSchemaTable();
             if (schema == null) return null;
             foreach (DataRow row in schema.Rows)
             {
@@ -65,7 +64,7 @@ namespace Devart.Data.MySql
         public override bool NextResult()
         {
             _types = null;
-            return _inner.NextResult();
+            return Inner.NextResult();
         }
     }
 }

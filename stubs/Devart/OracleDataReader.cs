@@ -9,14 +9,12 @@ using Npgsql;
 
 namespace Devart.Data.Oracle
 {
-    public class OracleDataReader : ForwardingDataReader
+    public class OracleDataReader : ForwardingDataReader<NpgsqlDataReader>
     {
-        private readonly NpgsqlDataReader _inner;
         private readonly bool _trimFixedChar;
 
         internal OracleDataReader(NpgsqlDataReader inner, bool trimFixedChar) : base(inner)
         {
-            _inner = inner;
             _trimFixedChar = trimFixedChar;
         }
 
@@ -26,7 +24,7 @@ namespace Devart.Data.Oracle
         /// </summary>
         private (string Name, int Size, int Precision, int Scale) OracleType(int ordinal, int size, int precision, int scale)
         {
-            var type = _inner.GetPostgresType(ordinal);
+            var type = Inner.GetPostgresType(ordinal);
             switch (type.InternalName)
             {
                 case "int2": return ("NUMBER", 0, 5, 0);
@@ -46,11 +44,11 @@ namespace Devart.Data.Oracle
             }
         }
 
-        private bool IsFixedChar(int ordinal) => _trimFixedChar && _inner.GetPostgresType(ordinal).InternalName == "bpchar";
+        private bool IsFixedChar(int ordinal) => _trimFixedChar && Inner.GetPostgresType(ordinal).InternalName == "bpchar";
 
         public override DataTable GetSchemaTable()
         {
-            var schema = _inner.GetSchemaTable();
+            var schema = Inner.GetSchemaTable();
             if (schema == null) return null;
             static int Facet(DataRow row, string name) => row[name] is int value && value > 0 ? value : 0;
             foreach (DataColumn column in schema.Columns) column.ReadOnly = false;
@@ -69,10 +67,10 @@ namespace Devart.Data.Oracle
 
         public override object GetValue(int ordinal)
         {
-            var value = _inner.GetValue(ordinal);
+            var value = Inner.GetValue(ordinal);
             return value is string text && IsFixedChar(ordinal) ? text.TrimEnd(' ') : value;
         }
 
-        public override string GetString(int ordinal) => IsFixedChar(ordinal) ? _inner.GetString(ordinal).TrimEnd(' ') : _inner.GetString(ordinal);
+        public override string GetString(int ordinal) => IsFixedChar(ordinal) ? Inner.GetString(ordinal).TrimEnd(' ') : Inner.GetString(ordinal);
     }
 }
