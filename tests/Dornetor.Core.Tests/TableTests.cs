@@ -74,5 +74,24 @@ namespace Dornetor.Core.Tests
             }
             Assert.Equal(new[] { "1:one", "2:null" }, seen);
         }
+
+        [Fact]
+        public void ReaderGivesBytesAndCharsInChunks()
+        {
+            var table = new Table();
+            table.AddColumn("bin", "varbinary");
+            table.AddColumn("chars", "text");
+            table.AddRow(new byte[] { 1, 2, 3, 4, 5 }, "abcde".ToCharArray());
+            var reader = table.GetReader();
+            reader.Read();
+
+            // Chunks of 2 from offsets 0, 2, 4 and 5: the last one is short, then nothing is left.
+            var bytes = new byte[2];
+            var chars = new char[2];
+            Assert.Equal(new long[] { 2, 2, 1, 0 }, new long[] { 0, 2, 4, 5 }.Select(o => reader.GetBytes(0, o, bytes, 0, 2)));
+            Assert.Equal(new long[] { 2, 2, 1, 0 }, new long[] { 0, 2, 4, 5 }.Select(o => reader.GetChars(1, o, chars, 0, 2)));
+            Assert.Equal((byte)5, bytes[0]);
+            Assert.Equal('e', chars[0]);
+        }
     }
 }

@@ -332,10 +332,11 @@ public class TableReader : IDataReader
     public long GetBytes(int i, long fieldOffset, byte[] buffer, int bufferoffset, int length)
     {
         var bytes = (byte[])this.Row[i];
-        // Copies exactly length bytes from fieldOffset and returns the full array length, not the
-        // count copied.
-        Array.Copy(bytes, fieldOffset, buffer, bufferoffset, length);
-        return bytes.Length;
+        // Copies at most length bytes from fieldOffset and returns the count copied, so the last
+        // chunk of a chunked read may be shorter and a read from the end gives 0.
+        int count = (int)Math.Min(length, bytes.Length - fieldOffset);
+        Array.Copy(bytes, fieldOffset, buffer, bufferoffset, count);
+        return count;
     }
 
     public char GetChar(int i)
@@ -346,8 +347,9 @@ public class TableReader : IDataReader
     public long GetChars(int i, long fieldoffset, char[] buffer, int bufferoffset, int length)
     {
         var chars = (char[])this.Row[i];
-        Array.Copy(chars, fieldoffset, buffer, bufferoffset, length);
-        return chars.Length;
+        int count = (int)Math.Min(length, chars.Length - fieldoffset);
+        Array.Copy(chars, fieldoffset, buffer, bufferoffset, count);
+        return count;
     }
 
     public IDataReader GetData(int i)
@@ -432,9 +434,10 @@ public class TableReader : IDataReader
 
     public int GetValues(object[] values)
     {
-        this.Row.Values.CopyTo(values, 0);
-        // Returns the caller array length, which is correct only when it has one slot per column.
-        return values.Length;
+        // Copies as many values as both arrays hold and returns that count.
+        int count = Math.Min(values.Length, this.Row.Values.Length);
+        Array.Copy(this.Row.Values, values, count);
+        return count;
     }
 
     public bool IsDBNull(int i)
