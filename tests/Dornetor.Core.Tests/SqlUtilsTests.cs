@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using Dornetor.Data;
 
 namespace Dornetor.Core.Tests
@@ -44,9 +45,26 @@ namespace Dornetor.Core.Tests
             Assert.Equal("'2024-01-15 10:30:45'", PostgreSqlUtils.Stringify(new DateTime(2024, 1, 15, 10, 30, 45, 500)));
             Assert.Equal("'2020-01-02T03:04:05.0000000+02:00'",
                 PostgreSqlUtils.Stringify(new DateTimeOffset(2020, 1, 2, 3, 4, 5, TimeSpan.FromHours(2))));
-            Assert.Equal("0x0AFF", PostgreSqlUtils.Stringify(new byte[] { 0x0A, 0xFF }));
+            Assert.Equal("'\\x0AFF'::bytea", PostgreSqlUtils.Stringify(new byte[] { 0x0A, 0xFF }));
             Assert.Equal("(1, 'a', NULL)", PostgreSqlUtils.Stringify(new List<object> { 1, "a", null }));
             Assert.Equal("'00000000-0000-0000-0000-000000000000'", PostgreSqlUtils.Stringify(Guid.Empty));
+        }
+
+        [Fact]
+        public void PostgreSqlStringifiesDatesWhateverTheCulture()
+        {
+            var culture = CultureInfo.CurrentCulture;
+            try
+            {
+                // th-TH counts years in the Buddhist calendar (2024 is 2567).
+                CultureInfo.CurrentCulture = new CultureInfo("th-TH");
+                Assert.Equal("'2024-01-15 10:30:45'", PostgreSqlUtils.Stringify(new DateTime(2024, 1, 15, 10, 30, 45)));
+                Assert.Equal("'2024-01-15T10:30:45.0000000Z'", PostgreSqlUtils.Stringify(new DateTimeOffset(2024, 1, 15, 10, 30, 45, TimeSpan.Zero)));
+            }
+            finally
+            {
+                CultureInfo.CurrentCulture = culture;
+            }
         }
 
         [Fact]

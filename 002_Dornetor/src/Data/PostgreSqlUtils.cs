@@ -1,5 +1,6 @@
 using System;
 using System.Collections;
+using System.Globalization;
 using System.Linq;
 using Dornetor.Types;
 
@@ -69,13 +70,14 @@ public static class PostgreSqlUtils
         if (value is bool) return (bool)value ? "1" : "0";
         if (value is bool?) return ((bool?)value).Value ? "1" : "0";
         if (value is long || value is long? || value is int || value is int? || value is short || value is short? || value is byte || value is byte? || value is ulong || value is ulong? || value is uint || value is uint? || value is ushort || value is ushort? || value is sbyte || value is sbyte?) return value.ToString();
-        // Only to the second; fractional seconds and the kind of the DateTime are dropped.
-        if (value is DateTime) return "'" + ((DateTime)value).ToString("yyyy-MM-dd HH:mm:ss") + "'";
-        if (value is DateTime?) return "'" + ((DateTime?)value).Value.ToString("yyyy-MM-dd HH:mm:ss") + "'";
+        // Only to the second, in the invariant culture; fractional seconds and the kind of the
+        // DateTime are dropped.
+        if (value is DateTime) return "'" + ((DateTime)value).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
+        if (value is DateTime?) return "'" + ((DateTime?)value).Value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
         if (value is DateTimeOffset) return "'" + ((DateTimeOffset)value).ToISOString() + "'";
         if (value is DateTimeOffset?) return "'" + ((DateTimeOffset?)value).Value.ToISOString() + "'";
-        // Bytes become hex after 0x, e.g. {0x0A, 0xFF} gives 0x0AFF.
-        if (value is byte[]) return "0x" + BitConverter.ToString((byte[])value).Replace("-", "");
+        // Bytes become a bytea literal in hex format, e.g. {0x0A, 0xFF} gives '\x0AFF'::bytea.
+        if (value is byte[]) return "'\\x" + BitConverter.ToString((byte[])value).Replace("-", "") + "'::bytea";
         // Other collections become a parenthesized list, each item stringified recursively, e.g.
         // {1, "a"} gives (1, 'a'), fit for an IN clause.
         if (value is IEnumerable) return "(" + String.Join(", ", ((IEnumerable)value).Cast<object>().Select(v => Stringify(v))) + ")";
