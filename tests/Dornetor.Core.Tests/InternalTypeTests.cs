@@ -30,6 +30,7 @@ namespace Dornetor.Core.Tests
         {
             Assert.Equal(printed, InternalType.Parse(name).ToString());
             Assert.Equal(InternalType.Parse(printed), new InternalType(printed));
+            Assert.Equal(InternalType.Parse(printed).GetHashCode(), new InternalType(printed).GetHashCode());
         }
 
         [Fact]
@@ -39,6 +40,7 @@ namespace Dornetor.Core.Tests
             Assert.Equal("text(max)", InternalType.Text.WithLength(5000).ToString());
             Assert.Equal("decimalstrict(10,2)", InternalType.Decimal.WithLength(10, 2).ToString());
             Assert.Null(InternalType.Parse(null));
+            Assert.Null(InternalType.Parse("System.NoSuchType"));
             Assert.Throws<DornetorException>(() => new InternalType("text (5)"));
             Assert.Throws<DornetorException>(() => InternalType.Parse(42));
         }

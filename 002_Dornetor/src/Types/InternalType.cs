@@ -863,12 +863,12 @@ namespace Dornetor.Types
     }
 
     /// <summary>
-    /// Returns the hash code of the object.
+    /// Returns the hash code of the object, from the same five fields that Equals compares.
     /// </summary>
     /// <returns>The hash code.</returns>
     public override int GetHashCode()
     {
-      return base.GetHashCode();
+      return System.HashCode.Combine(this.Enum, this.Length, this.Scale, this.Currency, this.Unit);
     }
     #endregion
 
@@ -936,9 +936,9 @@ namespace Dornetor.Types
             {
               bool bool_parsed;
 
-              // The exact strings "0" and "1" map to false and true. Anything else must be "true"
+              // The trimmed strings "0" and "1" map to false and true. Anything else must be "true"
               // or "false", in any letter case, for bool.TryParse.
-              switch (value as string)
+              switch (trimmedValue)
               {
                 case "0":
                   convertedValue = false;
@@ -1596,8 +1596,9 @@ namespace Dornetor.Types
     public static InternalType FromDotNet(System.Type type)
     {
         // Matching is on the short type name only, so a type named "Decimal" or "String" in
-        // another namespace maps too. Nullable<int>, named "Nullable`1", maps to null.
-        switch (type.Name)
+        // another namespace maps too. Nullable<int>, named "Nullable`1", maps to null, as does a
+        // null type.
+        switch (type?.Name)
         {
             case nameof(Boolean): return Boolean;
             case nameof(Byte): return new InternalType(Dornetor.Enums.InternalType.Byte);
@@ -1633,8 +1634,8 @@ namespace Dornetor.Types
     /// <returns>The detected internal type.</returns>
     public static InternalType FromDotNet(string type)
     {
-        // Blank names give null. Other names go to Type.GetType and must resolve from there, e.g.
-        // "System.Int32".
+        // Blank names give null. Other names go to Type.GetType, e.g. "System.Int32"; a name that
+        // does not resolve there gives null too.
         if (string.IsNullOrWhiteSpace(type))
           return null;
 
