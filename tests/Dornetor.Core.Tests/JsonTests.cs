@@ -54,6 +54,19 @@ namespace Dornetor.Core.Tests
         }
 
         [Fact]
+        public void ReturnedStreamsAreReadFromTheStart()
+        {
+            using (var stream = JsonHelper.SerializeToStream(Sample, SerializationType.External))
+            {
+                Assert.Equal(SerializationType.External, JsonHelper.Deserialize<Drawing>(stream, SerializationType.External).Kind);
+            }
+            using (var zippedStream = JsonHelper.SerializeAndGZipToStream(Sample, SerializationType.External))
+            {
+                Assert.Equal(SerializationType.External, JsonHelper.DeserializeGZip<Drawing>(zippedStream, SerializationType.External).Kind);
+            }
+        }
+
+        [Fact]
         public void JsonToObjectReadsOneOrSeveralValues()
         {
             var single = Assert.IsType<DynamicJsonObject>(Json.Convert.JsonToObject("{\"a\":1,\"b\":[true,\"x\",null]}"));

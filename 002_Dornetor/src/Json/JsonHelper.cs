@@ -40,6 +40,8 @@ namespace Dornetor.Json
 
 			if (type == SerializationType.Internal)
 				jsonSerializerSettings.TypeNameHandling = TypeNameHandling.Auto;
+			else if (type == SerializationType.External)
+				jsonSerializerSettings.Converters.Add(new StringEnumConverter());
 
 			return jsonSerializerSettings;
 		}
@@ -107,6 +109,7 @@ namespace Dornetor.Json
 
 			MemoryStream memoryStream = new MemoryStream();
 			SerializeToStream<T>(obj, memoryStream, jsonSerializer);
+			memoryStream.Position = 0;
 			return memoryStream;
 		}
 
@@ -139,6 +142,7 @@ namespace Dornetor.Json
 
 			MemoryStream memoryStream = new MemoryStream();
 			SerializeAndGZipToStream<T>(obj, memoryStream, jsonSerializer);
+			memoryStream.Position = 0;
 			return memoryStream;
 		}
 
@@ -296,7 +300,7 @@ namespace Dornetor.Json
 			if (stream == null)
 				return default(T);
 
-			using (GZipStream gzipStream = new GZipStream(stream, CompressionMode.Decompress))
+			using (GZipStream gzipStream = new GZipStream(stream, CompressionMode.Decompress, true))
 			{
 				return JsonHelper.Deserialize<T>(gzipStream, jsonSerializer);
 			}
