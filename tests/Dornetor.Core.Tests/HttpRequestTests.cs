@@ -53,6 +53,7 @@ namespace Dornetor.Core.Tests
             request.SetHeader("Referer", "http://127.0.0.1/from");
             request.SetHeader("Transfer-Encoding", "gzip");
             request.SetHeader("User-Agent", "dornetor-test");
+            request.SetHeader("Connection", "keep-alive");
             request.SetHeader("X-Trace", "1");
             request.SetAuthorization("Secret 123");
             request.SetContent("text/plain", "body");

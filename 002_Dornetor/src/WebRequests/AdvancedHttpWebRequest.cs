@@ -106,9 +106,9 @@ namespace Dornetor.WebRequests {
                     break;
 
                 case "connection":
-                    // Only the exact value Keep-Alive sets KeepAlive; any other value goes to
+                    // Keep-Alive, in any letter case, sets KeepAlive; any other value goes to
                     // Connection.
-                    if (value == "Keep-Alive") {
+                    if (string.Equals(value, "Keep-Alive", StringComparison.OrdinalIgnoreCase)) {
                         _WebRequest.KeepAlive = true;
                     } else {
                         _WebRequest.Connection = value;
@@ -374,11 +374,9 @@ namespace Dornetor.WebRequests {
                 if (new int[] { 301, 302, 303, 307, 308 }.Contains((int)httpWebResponse.StatusCode)) {
                     if (!string.IsNullOrWhiteSpace(httpWebResponse.Headers["Location"]) && _AllowedRedirections > 0) {
                         var location = httpWebResponse.Headers["Location"];
-                        // Only a path starting with / is turned into an absolute URL, on the
-                        // scheme, host and port of the old address.
-                        if (location.StartsWith("/")) {
-                            location = httpWebResponse.ResponseUri.Scheme + "://" + httpWebResponse.ResponseUri.Authority + location;
-                        }
+                        // A relative location is resolved against the old address, keeping its
+                        // scheme, host and port.
+                        location = new Uri(httpWebResponse.ResponseUri, location).AbsoluteUri;
                         var previousUri = _WebRequest.RequestUri;
                         var newRequest = Clone(location, copyContent: false);
                         // Authorization and cookies are kept only on the same host and when not
@@ -446,9 +444,7 @@ namespace Dornetor.WebRequests {
                 if (new int[] { 301, 302, 303, 307, 308 }.Contains((int)httpWebResponse.StatusCode)) {
                     if (!string.IsNullOrWhiteSpace(httpWebResponse.Headers["Location"]) && _AllowedRedirections > 0) {
                         var location = httpWebResponse.Headers["Location"];
-                        if (location.StartsWith("/")) {
-                            location = httpWebResponse.ResponseUri.Scheme + "://" + httpWebResponse.ResponseUri.Authority + location;
-                        }
+                        location = new Uri(httpWebResponse.ResponseUri, location).AbsoluteUri;
                         var previousUri = _WebRequest.RequestUri;
                         var newRequest = Clone(location, copyContent: false);
                         if (!KeepsCredentials(previousUri, newRequest._WebRequest.RequestUri)) {

@@ -140,9 +140,7 @@ namespace Dornetor.WebRequests {
                 throw new DornetorException("Response too big!");
             }
             try {
-                // Reads without passing keepOpen, so the streams are always closed here whatever
-                // the caller asked for.
-                return Json.Convert.JsonToObject(await GetResponseAsTextAsync().DoNotCaptureContext());
+                return Json.Convert.JsonToObject(await GetResponseAsTextAsync(keepOpen).DoNotCaptureContext());
             } finally {
                 if (!keepOpen) {
                     DisposeStreams();
