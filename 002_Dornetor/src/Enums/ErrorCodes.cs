@@ -50,18 +50,18 @@ namespace Dornetor.Enums
         {
             if (_EnumNamesByCode == null)
             {
-                _EnumNamesByCode = new Dictionary<int, string>();
+                // The map is filled while only this call sees it, and published when complete.
+                var enumNamesByCode = new Dictionary<int, string>();
 
                 var mainType = typeof(Dornetor.Enums.ErrorCodes);
 
                 // Top-level constants are added with no exception handling. A second top-level
-                // constant sharing a value would therefore throw here, and the map would be left
-                // half built.
+                // constant sharing a value would therefore throw here, and no map would be kept.
                 foreach (var field in mainType.GetFields())
                 {
                     // The cast assumes every public field is an int constant. A field of another
                     // type would throw an InvalidCastException.
-                    _EnumNamesByCode.Add((int)field.GetValue(null), field.Name);
+                    enumNamesByCode.Add((int)field.GetValue(null), field.Name);
                 }
 
                 // Only two levels of nesting are scanned, for example API.Authorization and
@@ -82,7 +82,7 @@ namespace Dornetor.Enums
                                     // drops it. The earlier name is kept and the duplicate is
                                     // skipped silently. For example, WorkerInternalTasks has 471
                                     // twice, and only the first name stays mapped.
-                                    _EnumNamesByCode.Add((int)field.GetValue(null), field.Name);
+                                    enumNamesByCode.Add((int)field.GetValue(null), field.Name);
                                 }
                                 catch (Exception) {}
                             }
@@ -95,11 +95,12 @@ namespace Dornetor.Enums
                         {
                             // Same duplicate rule as for sub-structs: the first name registered
                             // for a value keeps it.
-                            _EnumNamesByCode.Add((int)field.GetValue(null), field.Name);
+                            enumNamesByCode.Add((int)field.GetValue(null), field.Name);
                         }
                         catch (Exception) { }
                     }
                 }
+                _EnumNamesByCode = enumNamesByCode;
             }
 
             // TryGetValue leaves name null for an unmapped code, so callers must handle a null
