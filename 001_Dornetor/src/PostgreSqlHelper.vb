@@ -250,14 +250,13 @@ Public Module PostgreSqlHelper
             End If
 
             ' With an authority certificate, a chain whose only problem is an untrusted root is
-            ' accepted when its last element equals the supplied certificate. Any other
-            ' combination of errors, such as a name mismatch, is rejected. Equals here compares
-            ' issuer and serial number.
+            ' accepted when its last element is the supplied certificate, byte for byte. Any other
+            ' combination of errors, such as a name mismatch, is rejected.
             If Not String.IsNullOrEmpty(dataLoadInfo.SSLAuthorityCert) Then
                 Dim rootX509 As System.Security.Cryptography.X509Certificates.X509Certificate2 = GenerateX509Certificate2(dataLoadInfo.SSLAuthorityCert, Nothing)
                 cnx.UserCertificateValidationCallback = Function(sender As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, policyErrors As System.Net.Security.SslPolicyErrors)
                                                             If policyErrors = System.Net.Security.SslPolicyErrors.RemoteCertificateChainErrors AndAlso chain.ChainStatus.Length = 1 AndAlso chain.ChainStatus(0).Status = System.Security.Cryptography.X509Certificates.X509ChainStatusFlags.UntrustedRoot Then
-                                                                Return chain.ChainElements(chain.ChainElements.Count - 1).Certificate.Equals(rootX509)
+                                                                Return chain.ChainElements(chain.ChainElements.Count - 1).Certificate.RawData.SequenceEqual(rootX509.RawData)
                                                             End If
 
                                                             Return policyErrors = System.Net.Security.SslPolicyErrors.None

@@ -159,17 +159,31 @@ Public Class PostgreSqlHelperTests
         Assert.Throws(Of Renci.SshNet.Common.SshAuthenticationException)(Sub() PostgreSqlHelper.TestConnection(info))
     End Sub
 
-    <Fact>
-    Public Sub AnotherAuthorityIsRefused()
+    ''' <summary>
+    ''' Another authority, and one that copies the test CA's issuer name and serial number with
+    ''' another key.
+    ''' </summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub AnotherAuthorityIsRefused(sameNameAndSerial As Boolean)
         Dim info = NewInfo()
         info.Server = "localhost"
         info.UseSSL = True
         info.SSLMode = "Require"
         info.SSLValidateServerCertificate = True
         info.SSLAuthorityCert = File.ReadAllText(TestSettings.Get("OTHER_CA"))
-        ' Npgsql pools by connection string, not by callback: another timeout keeps this test
-        ' off the pooled connections that the right authority opened.
-        info.ConnectionTimeout = 9
+        If sameNameAndSerial Then
+            Dim ca = System.Security.Cryptography.X509Certificates.X509Certificate2.CreateFromPem(File.ReadAllText(TestSettings.Get("PG_CA")))
+            Using key = System.Security.Cryptography.RSA.Create(2048)
+                Dim request As New System.Security.Cryptography.X509Certificates.CertificateRequest(ca.SubjectName, key, System.Security.Cryptography.HashAlgorithmName.SHA256, System.Security.Cryptography.RSASignaturePadding.Pkcs1)
+                Dim signer = System.Security.Cryptography.X509Certificates.X509SignatureGenerator.CreateForRSA(key, System.Security.Cryptography.RSASignaturePadding.Pkcs1)
+                info.SSLAuthorityCert = request.Create(ca.IssuerName, signer, ca.NotBefore, ca.NotAfter, ca.SerialNumberBytes.ToArray()).ExportCertificatePem()
+            End Using
+        End If
+        ' Npgsql pools by connection string, not by callback: other timeouts keep each case off
+        ' the pooled connections that another authority opened.
+        info.ConnectionTimeout = If(sameNameAndSerial, 8, 9)
         Dim ex = Assert.Throws(Of NpgsqlException)(Sub() PostgreSqlHelper.TestConnection(info))
         Assert.IsType(Of System.Security.Authentication.AuthenticationException)(ex.InnerException)
     End Sub
