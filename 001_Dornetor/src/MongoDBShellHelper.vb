@@ -138,7 +138,9 @@ Public Module MongoDBShellHelper
                                 ' After the first "Error:" line, every later line is treated as
                                 ' error text, and the run fails once the shell exits.
                                 If (isError OrElse e.Data.StartsWith("Error:")) Then
-                                    sbError.AppendLine(e.Data)
+                                    SyncLock sbError
+                                        sbError.AppendLine(e.Data)
+                                    End SyncLock
                                     isError = True
                                     Return
                                 End If
@@ -196,7 +198,9 @@ Public Module MongoDBShellHelper
                     If shellProcess.HasExited = False Then
                         If endOnError = False Then
                             If isTimeout Then
-                                sbError.Append("Timeout expired.")
+                                SyncLock sbError
+                                    sbError.Append("Timeout expired.")
+                                End SyncLock
                             End If
                             shellProcess.StandardInput.WriteLine("exit")
                         End If
@@ -204,8 +208,10 @@ Public Module MongoDBShellHelper
                             shellProcess.Kill()
                         End If
                     End If
-                    ' A fixed one-second pause before ExitCode is read and the buffers are
-                    ' collected. Late lines can still arrive during it.
+                    ' Without a timeout, WaitForExit also waits until both handlers have taken
+                    ' the last line. A fixed one-second pause follows before ExitCode is read and
+                    ' the buffers are collected.
+                    shellProcess.WaitForExit()
                     Threading.Thread.Sleep(1000)
                     exitCode = shellProcess.ExitCode
                 End Using
@@ -346,11 +352,12 @@ Public Module MongoDBShellHelper
                         End If
                         Threading.Thread.Sleep(1000)
                     End While
-                    ' Waiting after Kill makes ExitCode readable.
+                    ' Waiting after Kill makes ExitCode readable. Without a timeout, WaitForExit
+                    ' also waits until the handler has taken the last stderr line.
                     If isTimeout AndAlso Not importProcess.HasExited Then
                         importProcess.Kill()
-                        importProcess.WaitForExit()
                     End If
+                    importProcess.WaitForExit()
                     exitCode = importProcess.ExitCode
                 End Using
             End Using

@@ -20,10 +20,8 @@ Public Class MongoDataRoot
 End Class
 
 ''' <summary>
-''' The Mongo tests run alone, after the others. The helper starts each shell at below-normal priority, counts its
-''' deadline from the start, and reads what the shell wrote a fixed second after it exits (WaitForExit with a timeout
-''' does not wait for the redirected output): CPU taken by the tests and servers running beside them made shells
-''' miss a deadline or their last lines.
+''' The Mongo tests run alone, after the others. The helper starts each shell at below-normal priority and counts its
+''' deadline from the start: CPU taken by the tests and servers running beside them made shells miss a deadline.
 ''' </summary>
 <CollectionDefinition("Mongo shell", DisableParallelization:=True)>
 Public Class MongoShellCollection
@@ -132,6 +130,10 @@ Public Class MongoDBShellHelperTests
         Dim result = MongoDBShellHelper.WriteRows(info, "imported", arrayFile, ShellRoot)
         Assert.Equal({2, 1}, {result.ImportedDocuments, result.FailedDocuments})
         Assert.True(File.Exists(arrayFile))
+        ' The summary line still counts when the handler takes it after the import has exited.
+        Dim slowHandler = Sub(p As Process) AddHandler p.ErrorDataReceived, Sub(s, e) Threading.Thread.Sleep(1500)
+        result = MongoDBShellHelper.WriteRows(info, "later", arrayFile, ShellRoot, processAction:=slowHandler)
+        Assert.Equal({2, 1}, {result.ImportedDocuments, result.FailedDocuments})
 
         Dim linesFile = Path.Combine(DataRoot, "lines 27104.json")
         File.WriteAllText(linesFile, "{ ""a"": 3 }" & vbLf & "not json" & vbLf & "{ ""a"": 4 }" & vbLf & "{ ""a"": 5 }" & vbLf)
