@@ -59,6 +59,7 @@ Public Class LogBuilder
                 If _StringBuilder IsNot Nothing Then
                     Return _StringBuilder.Length
                 ElseIf _StreamWriter IsNot Nothing Then
+                    _StreamWriter.Flush()
                     Return _FileStream.Position
                 End If
             End SyncLock
@@ -103,6 +104,7 @@ Public Class LogBuilder
             If _StringBuilder IsNot Nothing Then
                 Return _StringBuilder.ToString.Remove(0, CInt(from))
             ElseIf _FileStream IsNot Nothing Then
+                _StreamWriter?.Flush()
                 _FileStream.Position = from
                 Using reader As New StreamReader(_FileStream, Encoding.Unicode, False, 1024 * 80, True)
                     Return reader.ReadToEnd
@@ -120,6 +122,7 @@ Public Class LogBuilder
             If _StringBuilder IsNot Nothing Then
                 _StringBuilder.Remove(CInt(position), _StringBuilder.Length - CInt(position))
             ElseIf _FileStream IsNot Nothing Then
+                _StreamWriter?.Flush()
                 _FileStream.SetLength(position)
             End If
             If _CurrentLineStartPosition > position Then _CurrentLineStartPosition = position
@@ -136,6 +139,7 @@ Public Class LogBuilder
             If _StringBuilder IsNot Nothing Then
                 _StringBuilder.Remove(CInt(from), CInt([to] - from))
             ElseIf _FileStream IsNot Nothing Then
+                _StreamWriter?.Flush()
                 Dim x As Int32 = _FileStream.Length - [to]
                 If x > 0 Then
                     Dim buffer(x - 1) As Byte
@@ -221,6 +225,7 @@ Public Class LogBuilder
                 If _StringBuilder IsNot Nothing Then
                     _CurrentLineStartPosition = _StringBuilder.Length
                 ElseIf _FileStream IsNot Nothing Then
+                    _StreamWriter?.Flush()
                     _CurrentLineStartPosition = _FileStream.Position
                 End If
             End SyncLock
@@ -348,6 +353,7 @@ Public Class LogBuilder
             If _StringBuilder IsNot Nothing Then
                 Return _StringBuilder.ToString
             ElseIf _FileStream IsNot Nothing AndAlso _FileStream.CanRead Then
+                _StreamWriter?.Flush()
                 _FileStream.Position = 0
                 Using reader As New StreamReader(_FileStream, Encoding.Unicode, False, 1024 * 80, True)
                     Return reader.ReadToEnd

@@ -36,11 +36,16 @@ Public Class LogBuilderTests
         Assert.StartsWith("[19", New LogBuilder With {.TimeOffset = TimeSpan.FromDays(-36500)}.NewLine("x").ToString())
     End Sub
 
-    <Fact>
-    Public Sub RemovesSpansAndReadsFromAnOffsetInMemoryAndInAFile()
+    ''' <summary>
+    ''' In a file, also with a writer that keeps text in its buffer (AutoFlush off, its default).
+    ''' </summary>
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub RemovesSpansAndReadsFromAnOffsetInMemoryAndInAFile(autoFlush As Boolean)
         Dim path = IO.Path.GetTempFileName()
         Try
-            Using fs As New FileStream(path, FileMode.Create, FileAccess.ReadWrite), sw As New StreamWriter(fs, Encoding.Unicode) With {.AutoFlush = True}
+            Using fs As New FileStream(path, FileMode.Create, FileAccess.ReadWrite), sw As New StreamWriter(fs, Encoding.Unicode) With {.AutoFlush = autoFlush}
                 For Each item In {(New LogBuilder(), 1), (New LogBuilder(fs, sw), 2)}
                     Dim log = item.Item1, unit = item.Item2
                     log.NewLine("one", timestamp:=False)
