@@ -108,9 +108,9 @@ Public Module MySqlHelper
 
     Function GetDatabases(pDataLoadInfo As DataLoadInfo) As List(Of String)
         Return ExecuteAction(pDataLoadInfo, Function(server, boundPort)
-                                                ' Passing False for listDatabases means the
-                                                ' connection is bound to dataLoadInfo.Database.
-                                                Using connection As MySqlConnection = GetConnection(pDataLoadInfo, server, boundPort, False),
+                                                ' Passing True for listDatabases leaves the
+                                                ' connection unbound to dataLoadInfo.Database.
+                                                Using connection As MySqlConnection = GetConnection(pDataLoadInfo, server, boundPort, True),
                                                     command As MySqlCommand = New MySqlCommand("show databases", connection) With {.CommandTimeout = pDataLoadInfo.CommandTimeout}
                                                     OpenAndSetConnection(connection, pDataLoadInfo)
                                                     ' CommandTimeout here is a wall-clock limit on
@@ -230,7 +230,7 @@ Public Module MySqlHelper
     End Sub
 
     ''' <summary>
-    ''' listDatabases = True leaves Database unset. Every caller in this module passes False.
+    ''' listDatabases = True leaves Database unset. Only GetDatabases passes True.
     ''' </summary>
     Function GetConnection(dataLoadInfo As DataLoadInfo, server As String, port As Integer, Optional listDatabases As Boolean = False) As MySqlConnection
         ' CInt rounds fractional values and throws OverflowException above Integer.MaxValue.

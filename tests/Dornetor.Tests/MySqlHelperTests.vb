@@ -60,6 +60,10 @@ Public Class MySqlHelperTests
     <Fact>
     Public Sub DatabasesTablesColumnsRowCountAndTest()
         Assert.Contains("my_tests", MySqlHelper.GetDatabases(Info()))
+        ' Listing databases does not open the configured one, which need not exist.
+        Dim missingDatabase = Info()
+        missingDatabase.Database = "my_none"
+        Assert.Contains("my_tests", MySqlHelper.GetDatabases(missingDatabase))
         Assert.Contains("my_items", MySqlHelper.GetTables(Info()))
         Dim columns = MySqlHelper.GetTableColumns(Info())
         Assert.Equal({"id", "name"}, columns.Select(Function(c) c.ColumnName))
