@@ -265,9 +265,9 @@ Public Module DataLoadHelper
 
             column.SetInternalType(lType)
             If lSchema.Columns.Contains("IsUnique") OrElse lSchema.Columns.Contains("IsKey") Then
-                ' A column is marked as a unique key when either flag is True. DBNull and False
-                ' leave it unmarked.
-                If True.Equals(field("IsUnique")) OrElse True.Equals(field("IsKey")) Then
+                ' A column is marked as a unique key when either flag is True. DBNull, False and
+                ' a flag the schema lacks leave it unmarked.
+                If (lSchema.Columns.Contains("IsUnique") AndAlso True.Equals(field("IsUnique"))) OrElse (lSchema.Columns.Contains("IsKey") AndAlso True.Equals(field("IsKey"))) Then
                     column.ExtendedProperties.Add("UniqueKey", True)
                 End If
             End If
@@ -362,11 +362,19 @@ Public Module DataLoadHelper
 
                         Try
                             currentRow(lColumn) = value
-                        Catch ex As OverflowException When TypeOf pReader Is OdbcDataReader AndAlso lNewData.Rows.Count = 0
+                        Catch ex As ArgumentException When TypeOf ex.InnerException Is OverflowException AndAlso TypeOf pReader Is OdbcDataReader AndAlso lNewData.Rows.Count = 1
                             ' Overflow happend on the first row, we convert the type to Int64
                             ' Note: Only possible for ODBC. It has no possible schema information.
+                            ' A column that holds a row keeps its type, so it leaves the table while
+                            ' it is retyped, and then takes the value.
                             If lColumn.GetInternalType.IsInteger Then
+                                lNewData.Columns.Remove(lColumn)
                                 lColumn.SetInternalType(Types.InternalType.Int64)
+                                lNewData.Columns.Add(lColumn)
+                                lColumn.SetOrdinal(i)
+                                currentRow(lColumn) = value
+                            Else
+                                Throw
                             End If
                         End Try
                     End If

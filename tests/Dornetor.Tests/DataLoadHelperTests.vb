@@ -73,6 +73,11 @@ Public Class DataLoadHelperTests
         Assert.Equal({"System.Int32", "System.String", "System.Decimal"}, GetTableMetaData(plain).Columns.Select(Function(c) c.DataTypeName))
         Dim info = GetDataTableColumnInfo(plain)
         Assert.Equal({True, False, False}, info.Select(Function(c) c.IsPrimaryKey))
+        ' A schema with only one of the two key flags gives the same key.
+        For Each flag In {"IsUnique", "IsKey"}
+            Dim oneFlag = GetDataTableFromReader(FakeData.Reader(Source(), Sub(s) s.Columns.Remove(flag)))
+            Assert.Equal({True, False, False}, GetDataTableColumnInfo(oneFlag).Select(Function(c) c.IsPrimaryKey))
+        Next
         Assert.Null(info(0).SourceType)
         Assert.Equal(10, plain.Columns("Name").MaxLength)
 
