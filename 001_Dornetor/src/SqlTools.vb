@@ -70,7 +70,7 @@ Public Module SqlTools
     ''' </summary>
     ''' <param name="obj">Object to stringify</param>
     Public Function Stringify(obj As Object) As String
-        If IsDBNull(obj) Then
+        If obj Is Nothing OrElse IsDBNull(obj) Then
             Return Nothing
         Else
             ' Strings are excluded here so they are not enumerated character by character.
@@ -200,11 +200,11 @@ Public Module SqlTools
 
             __Output.Append(" = ")
 
-            If __param.Value Is Nothing Then
+            If __param.Value Is Nothing OrElse IsDBNull(__param.Value) Then
                 __Output.Append("NULL")
-            ElseIf TypeOf __param.Value Is String OrElse TypeOf __param.Value Is Date OrElse TypeOf __param.Value Is DateTimeOffset Then
-                ' Strings, dates and offsets are written as quoted text, and other values are
-                ' written with ToString.
+            ElseIf TypeOf __param.Value Is String OrElse TypeOf __param.Value Is Date OrElse TypeOf __param.Value Is DateTimeOffset OrElse TypeOf __param.Value Is Boolean OrElse TypeOf __param.Value Is Guid Then
+                ' Strings, dates, offsets, booleans and Guids are written as quoted text, and
+                ' other values are written with ToString.
                 __Output.Append(StringUtils.Quote(__param.SqlValue.ToString()))
             Else
                 __Output.Append(__param.Value.ToString())

@@ -22,6 +22,8 @@ Public Class SqlToolsTests
     Public Sub StringifiesValuesAsJavaScriptText()
         Dim utc As New Date(2024, 1, 2, 3, 4, 5, DateTimeKind.Utc)
         Assert.Null(Stringify(DBNull.Value))
+        Assert.Null(Stringify(Nothing))
+        Assert.Equal("[1,]", Stringify(New Object() {1, Nothing}))
         Assert.Equal("[1,ab,[2]]", Stringify(New Object() {1, "ab", New List(Of Integer) From {2}}))
         Assert.Equal("2024-01-02T03:04:05.0000000Z", Stringify(utc))
         Assert.Equal("2024-01-02 03:04:05.0000000", Stringify(New Date(2024, 1, 2, 3, 4, 5)))
@@ -45,6 +47,8 @@ Public Class SqlToolsTests
     Public Sub DeclaresParametersWithTheirTypes()
         Assert.Equal(String.Join(Environment.NewLine, "DECLARE @s AS NVarChar(4) = 'it''s';", "DECLARE @n AS Int = 5;", "DECLARE @x AS NVarChar = NULL;"),
                      GenerateParametersDeclaration(New Dictionary(Of String, Object) From {{"@s", "it's"}, {"@n", 5}, {"@x", Nothing}}))
+        Assert.Equal(String.Join(Environment.NewLine, "DECLARE @b AS Bit = 'True';", "DECLARE @g AS UniqueIdentifier = '00000000-0000-0000-0000-000000000000';", "DECLARE @d AS NVarChar = NULL;"),
+                     GenerateParametersDeclaration(New Dictionary(Of String, Object) From {{"@b", True}, {"@g", Guid.Empty}, {"@d", DBNull.Value}}))
         Dim p As New Microsoft.Data.SqlClient.SqlParameter("@m", SqlDbType.Decimal) With {.Precision = 10, .Scale = 2, .Value = 3D}
         Dim t As New Microsoft.Data.SqlClient.SqlParameter("@t", SqlDbType.Time) With {.Precision = 3, .Value = TimeSpan.Zero}
         Assert.Equal("DECLARE @m AS Decimal(10,2) = 3;" & Environment.NewLine & "DECLARE @t AS Time(3) = 00:00:00;", GenerateParametersDeclaration({p, t}))
