@@ -42,7 +42,8 @@ Public Class DataSchema
     Public Function ToClicTable() As ClicTable
         Dim cols As New List(Of ClicTable.Column)
 
-        For Each column In Columns.Select(Function(col)
+        ' A schema without a column list gives a table without columns.
+        For Each column In If(Columns, New List(Of DataSchemaColumn)).Select(Function(col)
                                               Return col
                                           End Function)
             Dim clicColumn As New ClicTable.Column(column.SourceName, column.InternalType)

@@ -49,10 +49,10 @@ Public Module NestedJsonHelper
                 If flattenObj Is Nothing Then
                     mapped.Add($"{prefix}{kvp.Key}", JsonConvert.SerializeObject(kvp.Value, Formatting.None))
                 Else
-                    ' ToDictionary throws ArgumentException when a flattened key is already
-                    ' mapped. For example, a literal key "a.b" read before a nested "a":{"b":...}
-                    ' collides here. The plain-value path below keeps the first key instead.
-                    mapped = mapped.Concat(flattenObj).ToDictionary(Function(x) x.Key, Function(x) x.Value)
+                    ' A flattened key that is already mapped keeps its first value, as on the
+                    ' plain-value path below. For example, a literal key "a.b" read before a
+                    ' nested "a":{"b":...} keeps the literal's value.
+                    mapped = mapped.Concat(flattenObj.Where(Function(x) Not mapped.ContainsKey(x.Key))).ToDictionary(Function(x) x.Key, Function(x) x.Value)
                 End If
 
                 'Remove column that create the new table which stall contains nested object

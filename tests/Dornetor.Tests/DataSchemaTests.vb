@@ -59,6 +59,7 @@ Public Class DataSchemaTests
         Assert.Equal("Id", clic.Columns(0).Header.Caption)
         Assert.Equal(schema, DataSchema.FromClicTable(clic))
         Assert.Null(DataSchema.FromClicTable(Nothing))
+        Assert.Empty(New DataSchema().ToClicTable().Columns)
     End Sub
 
     <Fact>
