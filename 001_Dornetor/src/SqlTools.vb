@@ -202,9 +202,9 @@ Public Module SqlTools
 
             If __param.Value Is Nothing OrElse IsDBNull(__param.Value) Then
                 __Output.Append("NULL")
-            ElseIf TypeOf __param.Value Is String OrElse TypeOf __param.Value Is Date OrElse TypeOf __param.Value Is DateTimeOffset OrElse TypeOf __param.Value Is Boolean OrElse TypeOf __param.Value Is Guid Then
-                ' Strings, dates, offsets, booleans and Guids are written as quoted text, and
-                ' other values are written with ToString.
+            ElseIf TypeOf __param.Value Is String OrElse TypeOf __param.Value Is Date OrElse TypeOf __param.Value Is DateTimeOffset OrElse TypeOf __param.Value Is Boolean OrElse TypeOf __param.Value Is Guid OrElse TypeOf __param.Value Is TimeSpan Then
+                ' Strings, dates, offsets, booleans, Guids and times are written as quoted text,
+                ' and other values are written with ToString.
                 __Output.Append(StringUtils.Quote(__param.SqlValue.ToString()))
             Else
                 __Output.Append(__param.Value.ToString())

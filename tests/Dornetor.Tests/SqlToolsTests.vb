@@ -51,6 +51,6 @@ Public Class SqlToolsTests
                      GenerateParametersDeclaration(New Dictionary(Of String, Object) From {{"@b", True}, {"@g", Guid.Empty}, {"@d", DBNull.Value}}))
         Dim p As New Microsoft.Data.SqlClient.SqlParameter("@m", SqlDbType.Decimal) With {.Precision = 10, .Scale = 2, .Value = 3D}
         Dim t As New Microsoft.Data.SqlClient.SqlParameter("@t", SqlDbType.Time) With {.Precision = 3, .Value = TimeSpan.Zero}
-        Assert.Equal("DECLARE @m AS Decimal(10,2) = 3;" & Environment.NewLine & "DECLARE @t AS Time(3) = 00:00:00;", GenerateParametersDeclaration({p, t}))
+        Assert.Equal("DECLARE @m AS Decimal(10,2) = 3;" & Environment.NewLine & "DECLARE @t AS Time(3) = '00:00:00';", GenerateParametersDeclaration({p, t}))
     End Sub
 End Class
