@@ -75,11 +75,11 @@ Public Module SqlTools
         Else
             ' Strings are excluded here so they are not enumerated character by character.
             If Not TypeOf obj Is String AndAlso TypeOf obj Is IEnumerable Then
-                Dim __elements As New List(Of Object)
+                Dim elements As New List(Of Object)
                 For Each item In DirectCast(obj, IEnumerable)
-                    __elements.Add(Stringify(item))
+                    elements.Add(Stringify(item))
                 Next
-                Return $"[{String.Join(",", __elements)}]"
+                Return $"[{String.Join(",", elements)}]"
             Else
                 Return ToSafeJSValue(obj).ToString()
             End If
@@ -91,12 +91,12 @@ Public Module SqlTools
             Return Nothing
         Else
             If Not TypeOf obj Is String AndAlso TypeOf obj Is IEnumerable Then
-                Dim __elements As New List(Of Object)
+                Dim elements As New List(Of Object)
                 For Each item In DirectCast(obj, IEnumerable)
-                    __elements.Add(ToSafeJSValue(item))
+                    elements.Add(ToSafeJSValue(item))
                 Next
 
-                Return __elements.ToArray()
+                Return elements.ToArray()
             End If
 
             If TypeOf obj Is Date? Then
@@ -104,30 +104,30 @@ Public Module SqlTools
             End If
 
             If TypeOf obj Is Date Then
-                Dim __date As Date = DirectCast(obj, Date)
+                Dim dateValue As Date = DirectCast(obj, Date)
                 ' Only UTC dates get the Z suffix. Local and unspecified dates are written with no
                 ' offset.
-                If __date.Kind = DateTimeKind.Utc Then
-                    Return __date.ToString("yyyy-MM-ddTHH:mm:ss.fffffffZ")
+                If dateValue.Kind = DateTimeKind.Utc Then
+                    Return dateValue.ToString("yyyy-MM-ddTHH:mm:ss.fffffffZ")
                 End If
-                Return __date.ToString("yyyy-MM-dd HH:mm:ss.fffffff")
+                Return dateValue.ToString("yyyy-MM-dd HH:mm:ss.fffffff")
             ElseIf TypeOf obj Is DateTimeOffset? Then
                 obj = DirectCast(obj, DateTimeOffset?).Value
             End If
 
             If TypeOf obj Is DateTimeOffset Then
-                Dim __datetimeoffset As DateTimeOffset = DirectCast(obj, DateTimeOffset)
+                Dim offsetValue As DateTimeOffset = DirectCast(obj, DateTimeOffset)
                 ' The offset is converted to UTC so that the Z suffix is correct.
-                __datetimeoffset = __datetimeoffset.ToUniversalTime()
+                offsetValue = offsetValue.ToUniversalTime()
 
-                Return __datetimeoffset.ToString("yyyy-MM-ddTHH:mm:ss.fffffffZ")
+                Return offsetValue.ToString("yyyy-MM-ddTHH:mm:ss.fffffffZ")
 
             ElseIf TypeOf obj Is TimeSpan Then
-                Dim __timespan As TimeSpan = DirectCast(obj, TimeSpan)
+                Dim duration As TimeSpan = DirectCast(obj, TimeSpan)
 
                 ' The duration is written as a time of day, so 26 hours gives 02:00:00.0000000.
                 ' Negative durations throw.
-                Return New Date(__timespan.Ticks).ToString("HH:mm:ss.fffffff")
+                Return New Date(duration.Ticks).ToString("HH:mm:ss.fffffff")
             Else
                 Return obj
             End If
@@ -156,17 +156,17 @@ Public Module SqlTools
         pColumnName = pColumnName.Replace(vbCr, " ").Replace(vbLf, " ").Trim()
 
         'Rename en cas de doublon
-        Dim __index As Integer = 0
-        Dim __tmpName As String = pColumnName
-        While pPreviousColumnNames.Any(Function(OtherColumnName) String.Equals(OtherColumnName, __tmpName, StringComparison.OrdinalIgnoreCase))
-            __index += 1
-            Dim __index_str As String = $" ({__index.ToString()})"
+        Dim suffixNumber As Integer = 0
+        Dim candidateName As String = pColumnName
+        While pPreviousColumnNames.Any(Function(OtherColumnName) String.Equals(OtherColumnName, candidateName, StringComparison.OrdinalIgnoreCase))
+            suffixNumber += 1
+            Dim suffix As String = $" ({suffixNumber.ToString()})"
             ' The base is shortened so that name plus suffix stays within 128 characters. With "
             ' (1)", that leaves 124 characters of base.
-            __tmpName = pColumnName.Substring(0, Math.Min(pColumnName.Length, 128 - __index_str.Length)) + __index_str
+            candidateName = pColumnName.Substring(0, Math.Min(pColumnName.Length, 128 - suffix.Length)) + suffix
         End While
 
-        pColumnName = __tmpName
+        pColumnName = candidateName
     End Sub
 
     ''' <summary>
@@ -179,40 +179,40 @@ Public Module SqlTools
     End Function
 
     Public Function GenerateParametersDeclaration(sqlParameters As IEnumerable(Of Microsoft.Data.SqlClient.SqlParameter)) As String
-        Dim __Output As New Text.StringBuilder
+        Dim output As New Text.StringBuilder
 
-        For Each __param In sqlParameters
-            If __Output.Length > 0 Then
-                __Output.AppendLine()
+        For Each parameter In sqlParameters
+            If output.Length > 0 Then
+                output.AppendLine()
             End If
-            __Output.Append("DECLARE ").Append(__param.ParameterName)
-            __Output.Append(" AS ").Append(__param.SqlDbType.ToString())
+            output.Append("DECLARE ").Append(parameter.ParameterName)
+            output.Append(" AS ").Append(parameter.SqlDbType.ToString())
 
-            If __param.Size > 0 Then
-                __Output.Append("(").Append(__param.Size).Append(")")
-            ElseIf __param.Precision > 0 Then
-                If __param.SqlDbType = SqlDbType.Decimal Then
-                    __Output.Append("(").Append(__param.Precision).Append(",").Append(__param.Scale).Append(")")
+            If parameter.Size > 0 Then
+                output.Append("(").Append(parameter.Size).Append(")")
+            ElseIf parameter.Precision > 0 Then
+                If parameter.SqlDbType = SqlDbType.Decimal Then
+                    output.Append("(").Append(parameter.Precision).Append(",").Append(parameter.Scale).Append(")")
                 Else
-                    __Output.Append("(").Append(__param.Precision).Append(")")
+                    output.Append("(").Append(parameter.Precision).Append(")")
                 End If
             End If
 
-            __Output.Append(" = ")
+            output.Append(" = ")
 
-            If __param.Value Is Nothing OrElse IsDBNull(__param.Value) Then
-                __Output.Append("NULL")
-            ElseIf TypeOf __param.Value Is String OrElse TypeOf __param.Value Is Date OrElse TypeOf __param.Value Is DateTimeOffset OrElse TypeOf __param.Value Is Boolean OrElse TypeOf __param.Value Is Guid OrElse TypeOf __param.Value Is TimeSpan Then
+            If parameter.Value Is Nothing OrElse IsDBNull(parameter.Value) Then
+                output.Append("NULL")
+            ElseIf TypeOf parameter.Value Is String OrElse TypeOf parameter.Value Is Date OrElse TypeOf parameter.Value Is DateTimeOffset OrElse TypeOf parameter.Value Is Boolean OrElse TypeOf parameter.Value Is Guid OrElse TypeOf parameter.Value Is TimeSpan Then
                 ' Strings, dates, offsets, booleans, Guids and times are written as quoted text,
                 ' and other values are written with ToString.
-                __Output.Append(StringUtils.Quote(__param.SqlValue.ToString()))
+                output.Append(StringUtils.Quote(parameter.SqlValue.ToString()))
             Else
-                __Output.Append(__param.Value.ToString())
+                output.Append(parameter.Value.ToString())
             End If
-            __Output.Append(";")
+            output.Append(";")
         Next
 
-        Return __Output.ToString()
+        Return output.ToString()
     End Function
 
 End Module

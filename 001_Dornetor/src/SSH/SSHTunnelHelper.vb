@@ -45,7 +45,7 @@ Module SSHTunnelHelper
             Case SSHAuthenticationMethod.Password
                 connectionInfo = New PasswordConnectionInfo(options.SSHServerHost, options.SSHPort, options.User, options.Password)
             Case SSHAuthenticationMethod.PrivateKey
-                Dim __stream As MemoryStream
+                Dim keyStream As MemoryStream
                 Dim keyFileInfo As PrivateKeyFile
 
                 If options.PrivateKeyIsFile Then
@@ -58,11 +58,11 @@ Module SSHTunnelHelper
                 Else
                     ' Inline key text is encoded as UTF-8 and parsed as if it were key file
                     ' content.
-                    __stream = New MemoryStream(Encoding.UTF8.GetBytes(options.PrivateKey))
+                    keyStream = New MemoryStream(Encoding.UTF8.GetBytes(options.PrivateKey))
                     If Not String.IsNullOrEmpty(options.PrivateKeyPassPhrase) Then
-                        keyFileInfo = New PrivateKeyFile(__stream, options.PrivateKeyPassPhrase)
+                        keyFileInfo = New PrivateKeyFile(keyStream, options.PrivateKeyPassPhrase)
                     Else
-                        keyFileInfo = New PrivateKeyFile(__stream)
+                        keyFileInfo = New PrivateKeyFile(keyStream)
                     End If
                 End If
 
@@ -117,7 +117,7 @@ Module SSHTunnelHelper
             Case SSHAuthenticationMethod.Password
                 connectionInfo = New PasswordConnectionInfo(options.SSHServerHost, options.SSHPort, options.User, options.Password)
             Case SSHAuthenticationMethod.PrivateKey
-                Dim __stream As MemoryStream
+                Dim keyStream As MemoryStream
                 Dim keyFileInfo As PrivateKeyFile
 
                 If options.PrivateKeyIsFile Then
@@ -127,11 +127,11 @@ Module SSHTunnelHelper
                         keyFileInfo = New PrivateKeyFile(options.PrivateKey)
                     End If
                 Else
-                    __stream = New MemoryStream(Encoding.UTF8.GetBytes(options.PrivateKey))
+                    keyStream = New MemoryStream(Encoding.UTF8.GetBytes(options.PrivateKey))
                     If Not String.IsNullOrEmpty(options.PrivateKeyPassPhrase) Then
-                        keyFileInfo = New PrivateKeyFile(__stream, options.PrivateKeyPassPhrase)
+                        keyFileInfo = New PrivateKeyFile(keyStream, options.PrivateKeyPassPhrase)
                     Else
-                        keyFileInfo = New PrivateKeyFile(__stream)
+                        keyFileInfo = New PrivateKeyFile(keyStream)
                     End If
                 End If
 
@@ -179,10 +179,10 @@ Module SSHTunnelHelper
             Case SSHAuthenticationMethod.Password
                 connectionInfo = New PasswordConnectionInfo(options.SSHServerHost, options.SSHPort, options.User, options.Password)
             Case SSHAuthenticationMethod.PrivateKey
-                Dim __stream = New MemoryStream(Encoding.UTF8.GetBytes(options.PrivateKey))
+                Dim keyStream = New MemoryStream(Encoding.UTF8.GetBytes(options.PrivateKey))
                 ' An empty passphrase is passed as Nothing, meaning an unencrypted key.
-                Dim __keyFileInfo As New PrivateKeyFile(__stream, If(String.IsNullOrEmpty(options.PrivateKeyPassPhrase), Nothing, options.PrivateKeyPassPhrase))
-                connectionInfo = New PrivateKeyConnectionInfo(options.SSHServerHost, options.SSHPort, options.User, {__keyFileInfo})
+                Dim keyFileInfo As New PrivateKeyFile(keyStream, If(String.IsNullOrEmpty(options.PrivateKeyPassPhrase), Nothing, options.PrivateKeyPassPhrase))
+                connectionInfo = New PrivateKeyConnectionInfo(options.SSHServerHost, options.SSHPort, options.User, {keyFileInfo})
             Case Else
                 Throw New NotImplementedException()
         End Select
