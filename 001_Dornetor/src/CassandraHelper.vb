@@ -94,8 +94,8 @@ Public Module CassandraHelper
                                     If dr.GetFieldType(i) Is GetType(Cassandra.LocalDate) Then
                                         NewRow(dt.Columns(i).ColumnName) = CType(dr(i), Cassandra.LocalDate).ToDateTimeOffset()
                                     ElseIf dr.GetFieldType(i) Is GetType(Cassandra.LocalTime) Then
-                                        Dim OracleTimeSpan = CType(dr(i), Cassandra.LocalTime)
-                                        NewRow(dt.Columns(i).ColumnName) = TimeSpan.FromTicks(OracleTimeSpan.TotalNanoseconds \ 100)
+                                        Dim CassandraTime = CType(dr(i), Cassandra.LocalTime)
+                                        NewRow(dt.Columns(i).ColumnName) = TimeSpan.FromTicks(CassandraTime.TotalNanoseconds \ 100)
                                     Else
                                         NewRow(dt.Columns(i).ColumnName) = dr(i)
                                     End If

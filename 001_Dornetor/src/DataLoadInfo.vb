@@ -138,7 +138,7 @@ Public Class DataLoadInfo
         Dim ConnectionString As String = String.Empty
         Select Case DataConnectionType
             Case "dataverse1"
-                Dim OleDbSqlConnectionStringBuilder As New Microsoft.Data.SqlClient.SqlConnectionStringBuilder With {
+                Dim DataverseConnectionStringBuilder As New Microsoft.Data.SqlClient.SqlConnectionStringBuilder With {
                     .DataSource = Server,
                     .ConnectTimeout = ConnectionTimeout,
                     .Encrypt = Encrypt,
@@ -151,9 +151,9 @@ Public Class DataLoadInfo
                 ' This type always uses Azure AD password authentication. AuthIsWindows and
                 ' AuthMode are not consulted.
                 If pListDatabases = False Then
-                    OleDbSqlConnectionStringBuilder.InitialCatalog = Database
+                    DataverseConnectionStringBuilder.InitialCatalog = Database
                 End If
-                ConnectionString = OleDbSqlConnectionStringBuilder.ConnectionString
+                ConnectionString = DataverseConnectionStringBuilder.ConnectionString
 
             Case "sqlserver", "azuresynapse1", "amazonrdssqlserver1"
                 Dim oSqlConnectionStringBuilder As New Microsoft.Data.SqlClient.SqlConnectionStringBuilder With {

@@ -140,13 +140,13 @@ Public Class LogBuilder
                 _StringBuilder.Remove(CInt(from), CInt([to] - from))
             ElseIf _FileStream IsNot Nothing Then
                 _StreamWriter?.Flush()
-                Dim x As Int32 = _FileStream.Length - [to]
-                If x > 0 Then
-                    Dim buffer(x - 1) As Byte
+                Dim tailLength As Int32 = _FileStream.Length - [to]
+                If tailLength > 0 Then
+                    Dim buffer(tailLength - 1) As Byte
                     _FileStream.Position = [to]
-                    _FileStream.Read(buffer, 0, x)
+                    _FileStream.Read(buffer, 0, tailLength)
                     _FileStream.SetLength(from)
-                    _FileStream.Write(buffer, 0, x)
+                    _FileStream.Write(buffer, 0, tailLength)
                 Else
                     _FileStream.SetLength(from)
                 End If
@@ -210,10 +210,10 @@ Public Class LogBuilder
             If _PendingLines.Count > 0 Then
                 ' The list is copied and cleared before replaying, because each recursive NewLine
                 ' would otherwise replay the same lines again.
-                Dim _Lines = _PendingLines.ToArray
+                Dim lines = _PendingLines.ToArray
                 _PendingLines.Clear()
-                For Each _Line In _Lines
-                    NewLine(_Line.Text, _Line.Formatting, _Line.Timestamp, False, False)
+                For Each line In lines
+                    NewLine(line.Text, line.Formatting, line.Timestamp, False, False)
                 Next
             End If
             SyncLock _SyncLock
@@ -242,10 +242,10 @@ Public Class LogBuilder
 
     Public Function FlushPendingLines() As LogBuilder
         If _PendingLines.Count > 0 Then
-            Dim _Lines = _PendingLines.ToArray
+            Dim lines = _PendingLines.ToArray
             _PendingLines.Clear()
-            For Each _Line In _Lines
-                NewLine(_Line.Text, _Line.Formatting, _Line.Timestamp, False, False)
+            For Each line In lines
+                NewLine(line.Text, line.Formatting, line.Timestamp, False, False)
             Next
         End If
         Return Me

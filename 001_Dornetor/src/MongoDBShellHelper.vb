@@ -69,7 +69,7 @@ Public Module MongoDBShellHelper
         Dim endOnError As Boolean = False
         Dim result As String
 
-        Dim errorOutput As String = Nothing
+        Dim commandLine As String = Nothing
         Dim sbError As Text.StringBuilder = New Text.StringBuilder
         Dim isError As Boolean = False
         Dim exitCode As Integer = 0
@@ -96,9 +96,9 @@ Public Module MongoDBShellHelper
                 directoryPath = pRootPath
             End If
             Using argumentBuilder As New MongoShellConnectionHelper.MongoShellArgumentBuilder()
-                ' Despite its name, this holds the full command line, password included. It is
-                ' kept so the catch block can attach a masked copy.
-                errorOutput = BuildArguments(argumentBuilder, pDataLoadInfo, argument)
+                ' The full command line, password included. It is kept so the catch block can
+                ' attach a masked copy.
+                commandLine = BuildArguments(argumentBuilder, pDataLoadInfo, argument)
                 Using shellProcess = New Process With {.StartInfo = New ProcessStartInfo With {
                      .FileName = directoryPath + "mongo.exe",
                      .CreateNoWindow = True,
@@ -108,7 +108,7 @@ Public Module MongoDBShellHelper
                      .RedirectStandardOutput = True,
                      .RedirectStandardError = True,
                      .RedirectStandardInput = True,
-                     .Arguments = errorOutput
+                     .Arguments = commandLine
                 }}
                     shellProcess.Start()
                     ' The priority can only be set once the process has started.
@@ -242,7 +242,7 @@ Public Module MongoDBShellHelper
             ex.Data.Add("Root path", pRootPath)
             ex.Data.Add("Directory path", directoryPath)
             ' The arguments carry credentials, so only the masked form is attached.
-            ex.Data.Add("Arguments", ProtectArguments(errorOutput))
+            ex.Data.Add("Arguments", ProtectArguments(commandLine))
             Throw
         End Try
         SyncLock sbOutput
@@ -270,7 +270,7 @@ Public Module MongoDBShellHelper
         Dim regexImported As Regex = New Regex("(([0-9]+) document\(s\) imported successfully.)")
         Dim regexFailed As Regex = New Regex("(([0-9]+) document\(s\) failed to import.)")
 
-        Dim output As String
+        Dim commandLine As String
         Dim sbError As Text.StringBuilder = New Text.StringBuilder
         Dim endOnError As Boolean = False
         Dim isError As Boolean = False
@@ -299,7 +299,7 @@ Public Module MongoDBShellHelper
 
             Using uriBuilder = New MongoShellConnectionHelper.MongoShellURIBuilder()
                 Dim uri = BuildMongoUri(uriBuilder, pDataLoadInfo)
-                output = MongoImportArrayCommand(uri, pDataLoadInfo, collection, filePath, isArray)
+                commandLine = MongoImportArrayCommand(uri, pDataLoadInfo, collection, filePath, isArray)
                 Using importProcess = New Process With {.StartInfo = New ProcessStartInfo With {
                      .FileName = directoryPath + "mongoimport.exe",
                      .CreateNoWindow = True,
@@ -308,7 +308,7 @@ Public Module MongoDBShellHelper
                      .RedirectStandardOutput = False,
                      .RedirectStandardError = True,
                      .RedirectStandardInput = False,
-                     .Arguments = output
+                     .Arguments = commandLine
                 }}
                     importProcess.Start()
                     importProcess.PriorityClass = ProcessPriorityClass.BelowNormal
@@ -377,8 +377,8 @@ Public Module MongoDBShellHelper
         Catch ex As Exception
             ex.Data.Add("Root path", pRootPath)
             ex.Data.Add("Directory path", directoryPath)
-            ' output is still Nothing if building the URI threw.
-            ex.Data.Add("Arguments", If(output Is Nothing, Nothing, ProtectArguments(output)))
+            ' commandLine is still Nothing if building the URI threw.
+            ex.Data.Add("Arguments", If(commandLine Is Nothing, Nothing, ProtectArguments(commandLine)))
             Throw
         Finally
             If deleteFileAfterWrite Then IO.File.Delete(filePath)

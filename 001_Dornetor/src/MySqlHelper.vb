@@ -132,11 +132,11 @@ Public Module MySqlHelper
                                                         command As MySqlCommand = New MySqlCommand("SHOW TABLES", connection) With {.CommandTimeout = pDataLoadInfo.CommandTimeout}
                                                     OpenAndSetConnection(connection, pDataLoadInfo)
                                                     Using dataReader = ExecuteReaderWithTimeout(command)
-                                                        Dim databases = New List(Of String)
+                                                        Dim tables = New List(Of String)
                                                         While dataReader.Read()
-                                                            databases.Add(dataReader.GetString(0))
+                                                            tables.Add(dataReader.GetString(0))
                                                         End While
-                                                        Return databases
+                                                        Return tables
                                                     End Using
                                                 End Using
                                             End Function)

@@ -61,21 +61,21 @@ Public Module NestedJsonHelper
                 End If
             Else
                 'Set value
-                Dim tmp As Object = Nothing
+                Dim value As Object = Nothing
 
                 ' A null value produces no key at all and disappears from the flattened output.
                 If kvp.Value IsNot Nothing Then
                     If TypeOf kvp.Value Is IDictionary(Of String, Object) AndAlso parent IsNot Nothing AndAlso parent.NodeLevel = MAX_NODE_LEVEL Then
-                        tmp = JsonConvert.SerializeObject(kvp.Value, Formatting.None)
+                        value = JsonConvert.SerializeObject(kvp.Value, Formatting.None)
                     Else
-                        tmp = kvp.Value
+                        value = kvp.Value
                     End If
 
                     'Create a composite key node path as the key-value-pair field name
                     Dim key As String = prefix & kvp.Key
 
                     If Not mapped.ContainsKey(key) Then
-                        mapped.Add(key, tmp)
+                        mapped.Add(key, value)
                     End If
 
                 End If

@@ -74,10 +74,10 @@ Public Module SqlServerHelper
         Return ExecuteAction(dataLoadInfo, AddressOf GetDataBasesAction)
     End Function
 
-    Private Function GetDataBasesAction(dataLoadInfos As DataLoadInfo) As List(Of String)
+    Private Function GetDataBasesAction(dataLoadInfo As DataLoadInfo) As List(Of String)
         ' This is the only query here that passes True to GetConnectionString.
-        Using connection As New Microsoft.Data.SqlClient.SqlConnection(dataLoadInfos.GetConnectionString(True)),
-                    command As New Microsoft.Data.SqlClient.SqlCommand("SELECT name FROM sys.databases", connection) With {.CommandTimeout = dataLoadInfos.CommandTimeout}
+        Using connection As New Microsoft.Data.SqlClient.SqlConnection(dataLoadInfo.GetConnectionString(True)),
+                    command As New Microsoft.Data.SqlClient.SqlCommand("SELECT name FROM sys.databases", connection) With {.CommandTimeout = dataLoadInfo.CommandTimeout}
             connection.Open()
             Using dataReader = command.ExecuteReader()
                 Dim databases = New List(Of String)
@@ -98,12 +98,12 @@ Public Module SqlServerHelper
                     command As New Microsoft.Data.SqlClient.SqlCommand("SELECT TABLE_SCHEMA, TABLE_NAME FROM INFORMATION_SCHEMA.TABLES", connection) With {.CommandTimeout = dataLoadInfo.CommandTimeout}
             connection.Open()
             Using dataReader = command.ExecuteReader()
-                Dim databases = New List(Of String)
+                Dim tables = New List(Of String)
                 While dataReader.Read()
                     ' Produces "schema.table", for example "dbo.Orders".
-                    databases.Add(dataReader.GetString(0) & "." & dataReader.GetString(1))
+                    tables.Add(dataReader.GetString(0) & "." & dataReader.GetString(1))
                 End While
-                Return databases
+                Return tables
             End Using
         End Using
     End Function
