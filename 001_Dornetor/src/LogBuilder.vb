@@ -305,7 +305,7 @@ Public Class LogBuilder
 
     Public Function WriteElapsedTime(elaspedTime As TimeSpan, Optional withParantheses As Boolean = True, Optional formatting As Enums.FormattingOptions = Enums.FormattingOptions.None) As LogBuilder
         If withParantheses Then
-            If LastCharacter <> Chr(32) Then
+            If LastCharacter <> " "c Then
                 Write(" ", Enums.FormattingOptions.None)
             End If
             ' Each parenthesis and the time are tagged separately, so a formatting value produces
@@ -320,7 +320,7 @@ Public Class LogBuilder
     End Function
 
     Public Function WriteOKWithElapsedTime(Optional stopWatch As Boolean = True) As LogBuilder
-        If LastCharacter <> Chr(32) Then
+        If LastCharacter <> " "c Then
             Write(" ", Enums.FormattingOptions.None)
         End If
         Write("OK", Enums.FormattingOptions.None).

@@ -133,9 +133,9 @@ Public Module OracleHelper
     End Function
 
     Private Sub ConnectionLostEvent(ByVal sender As Object, ByVal e As ConnectionLostEventArgs)
-        ' A retry is requested only for cause value 1 in context value 0 and while AttemptNumber
-        ' is below 10; every other case gets RetryMode value 0.
-        e.RetryMode = If(e.Cause = CType(1, ConnectionLostCause) AndAlso e.Context = CType(0, ConnectionLostContext) AndAlso e.AttemptNumber < 10, CType(1, RetryMode), CType(0, RetryMode))
+        ' A retry is requested only for a runtime error while a command executes and while
+        ' AttemptNumber is below 10; every other case throws.
+        e.RetryMode = If(e.Cause = ConnectionLostCause.RuntimeError AndAlso e.Context = ConnectionLostContext.Execute AndAlso e.AttemptNumber < 10, RetryMode.RetryAll, RetryMode.ThrowException)
     End Sub
 
     Public Function GetConnection(pDataLoadInfo As DataLoadInfo, Optional pListDatabases As Boolean = False) As OracleConnection

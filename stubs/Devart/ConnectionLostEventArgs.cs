@@ -1,6 +1,5 @@
 // Stand-in for Devart dotConnect (not the vendor's code): what a ConnectionLost handler receives
-// and answers, written from the MySqlHelper and OracleHelper handlers. The values are the ones the
-// Oracle handler compares by number (cause 1, context 0, retry 1, throw 0).
+// and answers, written from the MySqlHelper and OracleHelper handlers.
 using System;
 
 namespace Devart.Common
