@@ -14,9 +14,7 @@ Public Class DataSchema
         End If
 
         Dim dataTable As New DataTable
-        For Each column In Columns.Select(Function(col)
-                                              Return col
-                                          End Function)
+        For Each column In Columns
             Dim c As New DataColumn(column.SourceName)
 
             c.SetInternalType(column.InternalType)
@@ -43,9 +41,7 @@ Public Class DataSchema
         Dim cols As New List(Of ClicTable.Column)
 
         ' A schema without a column list gives a table without columns.
-        For Each column In If(Columns, New List(Of DataSchemaColumn)).Select(Function(col)
-                                              Return col
-                                          End Function)
+        For Each column In If(Columns, New List(Of DataSchemaColumn))
             Dim clicColumn As New ClicTable.Column(column.SourceName, column.InternalType)
 
             clicColumn.Header.Caption = column.DisplayName
@@ -184,9 +180,7 @@ Public Class DataSchemaColumn
     End Function
 
     Function GetInternalType() As Types.InternalType
-        Dim result As New Types.InternalType(Me.InternalType)
-
-        Return result
+        Return New Types.InternalType(Me.InternalType)
     End Function
 End Class
 

@@ -210,8 +210,7 @@ Public Module MySqlHelper
                                                            dataReader = ExecuteReaderWithTimeout(command)
                                                        End If
                                                        outputLog?.WriteElapsedTime(True, True, Enums.FormattingOptions.None)
-                                                       Dim dataTable = DataLoadHelper.GetDataTableFromReader(dataReader, rowCount, outputLog, True, True, True, Nothing, True)
-                                                       Return dataTable
+                                                       Return DataLoadHelper.GetDataTableFromReader(dataReader, rowCount, outputLog, True, True, True, Nothing, True)
                                                    Finally
                                                        ' The reader is disposed before the connection's
                                                        ' Using block ends, on both success and failure.

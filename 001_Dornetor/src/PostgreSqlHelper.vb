@@ -199,7 +199,6 @@ Public Module PostgreSqlHelper
     ''' parameter because under SSH it differs from dataLoadInfo.Port.
     ''' </summary>
     Public Function GetConnection(dataLoadInfo As DataLoadInfo, server As String, port As Integer, Optional pListDatabases As Boolean = False, Optional redshiftDataBase As Boolean = False) As NpgsqlConnection
-        Dim sSL As Boolean = dataLoadInfo.UseSSL
         Dim connectionString As New NpgsqlConnectionStringBuilder With {
             .Host = server,
             .Timeout = dataLoadInfo.ConnectionTimeout,
@@ -231,7 +230,7 @@ Public Module PostgreSqlHelper
         End If
 
         Dim cnx As New NpgsqlConnection
-        If sSL Then
+        If dataLoadInfo.UseSSL Then
             ' Enum.Parse is case-sensitive and throws ArgumentException if SSLMode is not an
             ' SslMode member name. The SSL mode must be set before the string is copied to the
             ' connection.

@@ -143,8 +143,7 @@ Public Module SqlServerHelper
         Using connection As New Microsoft.Data.SqlClient.SqlConnection(dataLoadInfo.GetConnectionString(False)),
                     command As New Microsoft.Data.SqlClient.SqlCommand(dataLoadInfo.Query, connection) With {.CommandTimeout = dataLoadInfo.CommandTimeout}
             connection.Open()
-            Dim dataTable = DataLoadHelper.GetDataTableFromCommand(command, rowCount, outputLog, True, True, True, True, "sqlserver", True, False)
-            Return dataTable
+            Return DataLoadHelper.GetDataTableFromCommand(command, rowCount, outputLog, True, True, True, True, "sqlserver", True, False)
         End Using
     End Function
 
