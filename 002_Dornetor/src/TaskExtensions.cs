@@ -26,9 +26,7 @@ namespace Dornetor {
         /// </summary>
         public static T WaitAndUnwrapException<T>(this Task<T> task) {
             try {
-                var configuredTask = task.DoNotCaptureContext();
-                var awaiter = configuredTask.GetAwaiter();
-                return awaiter.GetResult();
+                return task.DoNotCaptureContext().GetAwaiter().GetResult();
             } catch (AggregateException ex) {
                 if (ex.InnerExceptions.Count == 1) {
                     throw ex.InnerExceptions[0];

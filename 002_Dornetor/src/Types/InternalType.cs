@@ -243,8 +243,7 @@ namespace Dornetor.Types
         {
           // Parameters stay strings here and ObjectToInteger parses them later. "decimal(19, 4)"
           // gives "19" and " 4", and the leading space still parses to 4.
-          object[] splittedParameters = m.Groups[3].Value?.Split(',');
-          parameters = splittedParameters;
+          parameters = m.Groups[3].Value?.Split(',');
         }
       }
 
@@ -1298,8 +1297,7 @@ namespace Dornetor.Types
             }
 
             // DateTime.MinValue is treated as no value and converts to null with success.
-            DateTime minDate1 = System.DateTime.MinValue;
-            if (minDate1.Equals(return_datetime))
+            if (System.DateTime.MinValue.Equals(return_datetime))
             {
               convertedValue = null;
               error = null;
@@ -1770,8 +1768,7 @@ namespace Dornetor.Types
       {
         if (m.Groups[3].Success)
         {
-          object[] splittedParameters = m.Groups[3].Value?.Split(',');
-          parameters = splittedParameters;
+          parameters = m.Groups[3].Value?.Split(',');
         }
       }
 
@@ -2153,8 +2150,7 @@ namespace Dornetor.Types
         if (m.Groups[3].Success)
         {
           // Parameters come from group 4, the text inside the parentheses.
-          object[] splittedParameters = m.Groups[4].Value?.Split(',');
-          parameters = splittedParameters;
+          parameters = m.Groups[4].Value?.Split(',');
         }
       }
 
