@@ -846,7 +846,7 @@ namespace Dornetor.Types
       if (a is null)
         return (b is null);
 
-      return a.Equals((object)b);
+      return a.Equals(b);
     }
 
     /// <summary>
