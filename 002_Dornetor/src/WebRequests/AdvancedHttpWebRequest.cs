@@ -336,10 +336,10 @@ namespace Dornetor.WebRequests {
 
                 // Copies the stream from its current position in 80 KB chunks; the caller still
                 // owns the stream and must dispose it.
-                var buffer2 = new byte[81920];
+                var buffer = new byte[81920];
                 int bytesRead = 0;
-                while ((bytesRead = fileStream.Read(buffer2, 0, buffer2.Length)) != 0) {
-                    requestStream.Write(buffer2, 0, bytesRead);
+                while ((bytesRead = fileStream.Read(buffer, 0, buffer.Length)) != 0) {
+                    requestStream.Write(buffer, 0, bytesRead);
                 }
 
                 requestStream.Write(trailer, 0, trailer.Length);
