@@ -199,7 +199,7 @@ Public Module PostgreSqlHelper
     ''' parameter because under SSH it differs from dataLoadInfo.Port.
     ''' </summary>
     Public Function GetConnection(dataLoadInfo As DataLoadInfo, server As String, port As Integer, Optional pListDatabases As Boolean = False, Optional redshiftDataBase As Boolean = False) As NpgsqlConnection
-        Dim connectionString As New NpgsqlConnectionStringBuilder With {
+        Dim connectionStringBuilder As New NpgsqlConnectionStringBuilder With {
             .Host = server,
             .Timeout = dataLoadInfo.ConnectionTimeout,
             .ApplicationName = "TalvoLio DataLoader",
@@ -207,26 +207,26 @@ Public Module PostgreSqlHelper
             .ServerCompatibilityMode = If(redshiftDataBase, ServerCompatibilityMode.Redshift, ServerCompatibilityMode.None),
             .TrustServerCertificate = Not dataLoadInfo.SSLValidateServerCertificate
         }
-        connectionString.Port = port
+        connectionStringBuilder.Port = port
 
         ' This is set after the initializer, so it also replaces the Redshift compatibility mode
         ' chosen above.
         If Not dataLoadInfo.UseSchemaTables Then
-            connectionString.ServerCompatibilityMode = ServerCompatibilityMode.NoTypeLoading
+            connectionStringBuilder.ServerCompatibilityMode = ServerCompatibilityMode.NoTypeLoading
         End If
 
         ' Without a user name, neither user name nor password is put in the string, and
         ' AuthPassword is ignored.
         If Not String.IsNullOrEmpty(dataLoadInfo.AuthUser) Then
-            connectionString.Username = dataLoadInfo.AuthUser
-            connectionString.Password = dataLoadInfo.AuthPassword
+            connectionStringBuilder.Username = dataLoadInfo.AuthUser
+            connectionStringBuilder.Password = dataLoadInfo.AuthPassword
         End If
 
         ' Redshift always keeps the configured database, even when listing databases.
         If pListDatabases AndAlso redshiftDataBase = False Then
-            connectionString.Database = "postgres"
+            connectionStringBuilder.Database = "postgres"
         Else
-            connectionString.Database = dataLoadInfo.Database
+            connectionStringBuilder.Database = dataLoadInfo.Database
         End If
 
         Dim cnx As New NpgsqlConnection
@@ -234,8 +234,8 @@ Public Module PostgreSqlHelper
             ' Enum.Parse is case-sensitive and throws ArgumentException if SSLMode is not an
             ' SslMode member name. The SSL mode must be set before the string is copied to the
             ' connection.
-            connectionString.SslMode = [Enum].Parse(GetType(SslMode), dataLoadInfo.SSLMode)
-            cnx.ConnectionString = connectionString.ConnectionString
+            connectionStringBuilder.SslMode = [Enum].Parse(GetType(SslMode), dataLoadInfo.SSLMode)
+            cnx.ConnectionString = connectionStringBuilder.ConnectionString
 
             ' A client certificate is used only when both the certificate and the key are present;
             ' either one alone is ignored. The certificate is built once here, and the callback
@@ -262,7 +262,7 @@ Public Module PostgreSqlHelper
                                                         End Function
             End If
         Else
-            cnx.ConnectionString = connectionString.ConnectionString
+            cnx.ConnectionString = connectionStringBuilder.ConnectionString
         End If
 
         Return cnx
