@@ -2276,7 +2276,7 @@ namespace Dornetor.Types
         case Dornetor.Enums.InternalType.Money:
         case Dornetor.Enums.InternalType.MoneySmall:
           // Both money kinds map to money, and the currency is not kept.
-          return $"money";
+          return "money";
 
         case Dornetor.Enums.InternalType.Date: return "date";
         case Dornetor.Enums.InternalType.DateTime: return "timestamp(3)";
